@@ -1,0 +1,736 @@
+Imports System.ComponentModel
+Imports System.Runtime.InteropServices
+Imports System.Text.RegularExpressions
+
+Partial Public NotInheritable Class DownloadForm
+    Inherits System.Windows.Forms.Form
+
+    ''' <summary>
+    ''' This returns nonzero on success and fills the three ByRef values in bytes.
+    ''' </summary>
+    <DllImport("kernel32", EntryPoint:="GetDiskFreeSpaceEx")>
+    Private Shared Function GetDiskFreeSpaceEx(ByVal lpDirectoryName As String, ByRef lpFreeBytesAvailable As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Long
+    End Function
+
+    ''' <summary>
+    ''' Runs when the transfer worker finishes. Detaches the download handlers, retries when a log entry matches and attempts remain, otherwise restores the controls and reports the result.
+    ''' </summary>
+    Private Sub OnDownloadCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+
+        Dim hasMatch = False
+
+        Try
+            ' The download events are detached before anything else, so no further progress or
+            ' completion callbacks from bjx reach this form while it resets. A failure to detach
+            ' is ignored and does not stop the rest of the handler.
+            RemoveHandler Me.ProgressView.bjx.DownloadFileCompleted, AddressOf bbb
+            RemoveHandler Me.ProgressView.bjx.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
+        Catch
+        End Try
+
+        Try
+            Me._logger.bhm(StringTable.fg(1123830303) + Me.bbl.Text.Trim())
+        Catch
+
+        End Try
+
+        ' When bjw is set, the log is not inspected and no retry is queued. The controls are
+        ' restored and message 108 is shown instead of 107.
+        If Not Me.ProgressView.bjw Then
+
+            'Checks the log entries for a matching line
+            For Each item As Object In Me.__ncdc467f8a5037f2695211c4b.Items
+
+                ' The comparison is made on upper-cased, trimmed text. One matching entry anywhere
+                ' in the list is enough, and the loop still visits every entry.
+                If item.ToString().ToUpper().Trim().Contains(StringTable.fg(1123830783)) Then
+
+                    hasMatch = True
+
+                End If
+
+            Next
+
+            If hasMatch Then
+
+                ' Each failed run that still has attempts left only lowers _maxParallel and sets
+                ' _isStopping. The new attempt starts on the next OnTimerTick, not here. The
+                ' buttons stay disabled and no result message is shown in the meantime.
+                If Me._maxParallel > 0 Then
+
+                    Me._maxParallel -= 1
+
+                    Me.ProgressView.ald(StringTable.fg(1123834538))
+
+                    Me._logger.bhm(StringTable.fg(1123830733))
+
+                    Me._isStopping = True
+
+                Else
+
+                    Me._logger.bhm(StringTable.fg(1123830662))
+
+                    Try
+                        Me.__n1396f58cefda46952099ff6d.Enabled = True
+                    Catch
+                    End Try
+
+                    Try
+                        Me.__n1396f58cefda46952099ff6d.Image = ResourceStrings.BitmapResource06
+                    Catch
+                    End Try
+
+                    Try
+                        Me.bbq.Enabled = True
+                    Catch
+                    End Try
+
+
+                    Try
+                        Me.__n5142c326fc3737a72a6c05f3.Visible = False
+                        Me.__n5142c326fc3737a72a6c05f3.Enabled = True
+                        Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource06
+                    Catch
+                    End Try
+
+                    Try
+                        Me.bbn.Enabled = True
+                        Me.__na1dba5761d519d89ed202cc1.Enabled = True
+                        Me.IsRunning = False
+                    Catch
+                    End Try
+
+                    ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+                    RaiseEvent _errorHandler()
+
+                    RaiseEvent _finishedHandler()
+
+                    RaiseEvent SyncHandler()
+
+                    ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+                    Me.__n86c1ac75f57dc0a0d5af2f7d.Cursor = Cursors.Default
+
+                    Try
+                        ' This resets the attempt budget for the next run. From 2, a failing run
+                        ' is retried at 2→1 and 1→0, and the third failure reaches this branch, so
+                        ' there are three runs in all.
+                        Me._maxParallel = 2
+                    Catch
+                    End Try
+
+                    MessageBoxHelper.apw(Me.Resources.aqc(107).aub,
+                                      Me.Resources.aqc(107).auc,
+                                      MessageBoxButtons.OK,
+                                      MessageBoxIcon.Information,
+                                      MessageBoxDefaultButton.Button1)
+
+                End If
+
+
+            Else
+
+
+                Try
+                    Me.__n1396f58cefda46952099ff6d.Enabled = True
+                    Me.__n1396f58cefda46952099ff6d.Image = ResourceStrings.BitmapResource06
+                Catch
+                End Try
+
+                Try
+                    Me.__n5142c326fc3737a72a6c05f3.Visible = False
+                    Me.__n5142c326fc3737a72a6c05f3.Enabled = True
+                    Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource06
+                Catch
+                End Try
+
+                Me.bbn.Enabled = True
+                Me.bbq.Enabled = True
+                Me.__na1dba5761d519d89ed202cc1.Enabled = True
+                Me.IsRunning = False
+
+                ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+                RaiseEvent _errorHandler()
+
+                RaiseEvent _finishedHandler()
+
+                RaiseEvent SyncHandler()
+
+                ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+                Me.__n86c1ac75f57dc0a0d5af2f7d.Cursor = Cursors.Default
+
+                ' Each event is raised in its own Try, so an exception from a StartedHandler
+                ' subscriber is logged and FinishedHandler is still raised.
+                Try
+                    RaiseEvent StartedHandler()
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123830598) + ex.ToString())
+                End Try
+
+                Try
+                    RaiseEvent FinishedHandler()
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123830572) + ex.ToString())
+                End Try
+
+                Try
+                    Me._maxParallel = 2
+                Catch
+                End Try
+
+                MessageBoxHelper.apw(Me.Resources.aqc(107).aub,
+                                      Me.Resources.aqc(107).auc,
+                                      MessageBoxButtons.OK,
+                                      MessageBoxIcon.Information,
+                                      MessageBoxDefaultButton.Button1)
+
+            End If
+
+
+        Else
+
+            Try
+                RaiseEvent StartedHandler()
+            Catch ex As Exception
+                Me._logger.bhm(StringTable.fg(1123830598) + ex.ToString())
+            End Try
+
+            Try
+                RaiseEvent FinishedHandler()
+            Catch ex As Exception
+                Me._logger.bhm(StringTable.fg(1123830572) + ex.ToString())
+            End Try
+
+            Try
+                Me._maxParallel = 2
+            Catch
+            End Try
+
+            MessageBoxHelper.apw(Me.Resources.aqc(108).aub,
+                                  Me.Resources.aqc(108).auc,
+                                  MessageBoxButtons.OK,
+                                  MessageBoxIcon.Information,
+                                  MessageBoxDefaultButton.Button1)
+
+            Me.bbq.Enabled = True
+
+            Me.__n1396f58cefda46952099ff6d.Enabled = True
+
+            Try
+                Me.__n1396f58cefda46952099ff6d.Image = ResourceStrings.BitmapResource06
+            Catch
+            End Try
+
+            Try
+                Me.__n5142c326fc3737a72a6c05f3.Visible = False
+                Me.__n5142c326fc3737a72a6c05f3.Enabled = True
+                Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource06
+            Catch
+            End Try
+
+            Me.bbn.Enabled = True
+            Me.__na1dba5761d519d89ed202cc1.Enabled = True
+            Me.IsRunning = False
+
+            ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+            RaiseEvent _errorHandler()
+
+            RaiseEvent _finishedHandler()
+
+            RaiseEvent SyncHandler()
+
+            ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+            Me.__n86c1ac75f57dc0a0d5af2f7d.Cursor = Cursors.Default
+
+        End If
+
+    End Sub
+
+
+    Private Sub IgnoreEvent(sender As Object, e As EventArgs)
+
+
+    End Sub
+
+    Private Sub ConfirmAndCancel()
+
+        Dim answer As MsgBoxResult
+
+        answer = MessageBoxHelper.apw(Me.Resources.aqc(109).aub,
+                           Me.Resources.aqc(109).auc,
+                           MessageBoxButtons.YesNo,
+                           MessageBoxIcon.Warning,
+                           MessageBoxDefaultButton.Button1)
+
+        'User has confirmed they want to cancel downloading
+        Try
+
+            If answer = MsgBoxResult.Yes Then
+
+                'Lock's the window to prevent other commands being called while process is finishing
+                ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+                Try
+                    ' The cancel control is disabled first, so it cannot be used again while the
+                    ' abort is in progress.
+                    Me.__n5142c326fc3737a72a6c05f3.Enabled = False
+                    Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource03
+                Catch
+                End Try
+
+                Me.ProgressView.akt(True)
+
+                Try
+                    ' The catch is local, so ew below still runs after a failed Abort and the
+                    ' window does not stay locked.
+                    Me.__n37198eb40d5c4f69bf443d86.Abort()
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123830586) + ex.ToString())
+                End Try
+
+                ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+
+            End If
+
+        Catch ex As Exception
+            Me._logger.bhm(StringTable.fg(1123830533) + ex.ToString())
+        End Try
+
+    End Sub
+
+    Private Sub OnTimerTick(sender As Object, e As EventArgs)
+
+        'Is called every second to send updates of the download size etc
+
+        Try
+
+            'Because timings are a constrctued display element of a progress bar, not an actual download status element
+            'it cannot be relied upon to detect when all data has been received and the actual operation is completed
+            'instead, unlike all other filesize checks, we manually add a certain amount of bytes to simulate (actual) completion
+            'just in case we need to break outa timings loop
+
+            Dim state As DownloadState
+
+            If Me.ProgressView.bkb = True Then
+
+                Try
+
+                    state = Me.ProgressView
+
+                    state.akt(state.bjy + 1000)
+
+                Catch
+                End Try
+
+            End If
+
+            'Updates the speed and remaining time while downloading
+            If Me.ProgressView.bka = True Then
+
+                Try
+                    Me.RetryCount = Me.__n37198eb40d5c4f69bf443d86.SecondsElapsed
+                Catch
+                End Try
+
+
+                Try
+
+                    ' These shift the previous sample into _lastBytes, so SpeedTotal is the bytes
+                    ' gained since the last tick. For example, 1,500,000 then 2,000,000 gives
+                    ' 500,000.
+                    Me._lastBytes = Me._lastBytesSample
+                    Me._lastBytesSample = Me._bytesDownloaded
+                    Me.SpeedTotal = Me._lastBytesSample - Me._lastBytes
+
+                    If Regex.IsMatch(Me.SpeedTotal.ToString, StringTable.fg(1123830544)) = True Then
+                        ' This keeps a sliding window of at most 10 samples by dropping the
+                        ' oldest. A value whose text fails the pattern is discarded and does not
+                        ' push an older sample out.
+                        If Me._speedSamples.Count < 10 Then
+                            Try
+                                Me._speedSamples.Add(Me.SpeedTotal)
+                            Catch
+                            End Try
+                        Else
+                            Try
+                                Me._speedSamples.RemoveAt(0)
+                                Me._speedSamples.Add(Me.SpeedTotal)
+                            Catch
+                            End Try
+                        End If
+                    End If
+
+                    Try
+                        ' Average throws on an empty list. While no sample has been accepted, the
+                        ' catch leaves PreviousTotal at its last value.
+                        Me.PreviousTotal = Me._speedSamples.Average
+                    Catch
+                    End Try
+
+                Catch
+                End Try
+
+                Try
+                    'Speed in bytes per second
+                    Me.LastSpeed = Me.__n37198eb40d5c4f69bf443d86.CurrentKBpsSpeed * 1000
+
+                    'Bytes remaining
+                    Me.LastElapsed = Me.TotalBytes - Me.BytesPerFile.Sum
+
+                    'Seconds remaining
+                    Me._elapsedSeconds = Me.LastElapsed / Me.LastSpeed
+
+                    ' When LastSpeed is 0 the quotient is not a finite number. The CInt
+                    ' conversions below then throw OverflowException, and the outer Catch leaves
+                    ' the remaining-time text as it was for this tick.
+                    If Me._elapsedSeconds > 60 Then
+
+                        If Me._elapsedSeconds > 3600 Then
+                            Me.ErrorCount = CInt((Me._elapsedSeconds / 3600))
+                        Else
+                            Me.ErrorCount = 0
+                        End If
+
+                        ' CInt rounds to the nearest integer rather than truncating. For example,
+                        ' 4000 s gives 4000 / 3600 = 1.11 → 1 hour, then (4000 − 3600) / 60 = 6.67
+                        ' → 7 minutes.
+                        Me.SkippedCount = CInt(((Me._elapsedSeconds - (Me.ErrorCount * 3600)) / 60))
+
+                    Else
+                        Me.SkippedCount = 0
+                    End If
+
+                    ' Under a minute, only whole seconds are shown. Otherwise the hours and
+                    ' minutes are shown.
+                    If Me.ErrorCount = 0 AndAlso Me.SkippedCount = 0 Then
+                        If Regex.IsMatch(CInt(Me._elapsedSeconds).ToString, StringTable.fg(1123830544)) = True Then
+                            Me.ProgressView.akx(Me.Resources.aqc(122).aub & CInt(Me._elapsedSeconds) & StringTable.fg(1123829984))
+                        End If
+                    Else
+
+                        If Regex.IsMatch(Me.SkippedCount.ToString, StringTable.fg(1123830544)) = True AndAlso Regex.IsMatch(Me.ErrorCount.ToString, StringTable.fg(1123830544)) = True Then
+                            Me.ProgressView.akx(Me.Resources.aqc(122).aub & Me.ErrorCount & StringTable.fg(1123830011) & Me.SkippedCount & StringTable.fg(1123829966))
+                        End If
+
+                    End If
+
+                Catch
+                End Try
+
+            End If
+
+            'Has file completed the download and saving process?
+            If Me.ProgressView.bkc = True Then
+
+                Try
+                    Dim elapsed As TimeSpan = DateTime.Now.Subtract(Me._startTime)
+                    ' TimeSpan.Hours is only the 0–23 part, so Days must be tested first.
+                    ' Otherwise a run longer than a day would drop the whole days from the text.
+                    If elapsed.Days > 0 Then
+                        Me.ProgressView.alb(Me.Resources.aqc(124).aub & String.Format(StringTable.fg(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                    Else
+                        If elapsed.Hours > 0 Then
+                            Me.ProgressView.alb(Me.Resources.aqc(124).aub & String.Format(StringTable.fg(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                        Else
+                            Me.ProgressView.alb(Me.Resources.aqc(124).aub & String.Format(StringTable.fg(1123829936), elapsed.Minutes, elapsed.Seconds))
+                        End If
+                    End If
+                Catch
+                End Try
+
+                Try
+                    RaiseEvent StartedHandler()
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123830598) + ex.ToString())
+                End Try
+
+                Try
+                    RaiseEvent FinishedHandler()
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123830572) + ex.ToString())
+                End Try
+
+            End If
+
+            'Has another attempt been requested?
+            If Me._isStopping Then
+
+                'Clear the request before starting again
+                Me._isStopping = False
+
+                ' _isStopping is already cleared at this point. A StartTransfer that throws is
+                ' therefore swallowed and not tried again on the following ticks.
+                Try
+                    Me.StartTransfer()
+                Catch
+                End Try
+            End If
+
+            If Me.blv Then
+                Me.bbb(False)
+                RaiseEvent _stalledHandler()
+            End If
+
+        Catch
+        End Try
+
+
+    End Sub
+
+    Private Sub UpdateHorizontalExtent()
+
+        'Widens the horizontal scroll range to fit the last entry
+        If Me.__ncdc467f8a5037f2695211c4b.Items.Count - 1 <> -1 Then
+
+            ' This runs only when the list has at least one entry. The extent is taken from the
+            ' width of the newest entry.
+            Try
+                Me.__ncdc467f8a5037f2695211c4b.HorizontalScrollbar = True
+                Dim g As Graphics = Me.__ncdc467f8a5037f2695211c4b.CreateGraphics()
+                Dim textWidth As Integer = g.MeasureString(Me.__ncdc467f8a5037f2695211c4b.Items((Me.__ncdc467f8a5037f2695211c4b.Items.Count - 1)).ToString(), Me.__ncdc467f8a5037f2695211c4b.Font).Width
+                Me.__ncdc467f8a5037f2695211c4b.HorizontalExtent = textWidth
+            Catch ex As Exception
+                Me._logger.bhm(StringTable.fg(1123829888) + ex.ToString())
+            End Try
+
+        End If
+
+
+    End Sub
+
+
+    Public Function GetFreeSpaceText(ByVal path As String) As String
+
+
+        Dim result As Long = 0
+        Dim freeBytesAvailable As Long
+        Dim totalNumberOfBytes As Long
+        Dim totalNumberOfFreeBytes As Long
+        Try
+            result = GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
+        Catch ex As Exception
+            Me._logger.bhm(StringTable.fg(1123829883) + path.ToString() + StringTable.fg(1123876584) + ex.ToString())
+        End Try
+
+
+        ' Any zero result, or an exception from the call, leaves result at 0, and the fallback
+        ' text is returned.
+        If result > 0 Then
+            Return CStr(Me.BytesToMegabytes(totalNumberOfFreeBytes))
+        Else
+            Return StringTable.fg(1123829846)
+        End If
+
+
+    End Function
+
+    Private Function BytesToMegabytes(ByVal bytes As Long) As Long
+
+        Try
+
+            ' For example, 5,368,709,120 bytes / 1024 / 1024 = 5120 megabytes. If this fails, the
+            ' Catch falls through and the function returns 0.
+            Dim megabytes As Double = bytes / 1024 / 1024
+
+            Return Format(megabytes, StringTable.fg(1123874582))
+
+        Catch
+        End Try
+
+
+    End Function
+
+    Private Sub OnExitClick(sender As Object, e As EventArgs)
+
+        Try
+
+            ' While a run is active the click is ignored without any message.
+            If Me.IsRunning = False Then
+
+                Try
+                    Me._logger.un = False
+                    Me._logger.acb()
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123829806) + ex.ToString())
+                End Try
+
+
+                Me.Close()
+            End If
+
+        Catch
+
+        End Try
+
+    End Sub
+
+    Private Sub HideLogWindow()
+
+        Try
+
+            ' This can run off the UI thread. Control work is done only on the UI thread, reached
+            ' through _hideLogCallback.
+            If Me.InvokeRequired Then
+                Me.Invoke(Me._hideLogCallback)
+            Else
+
+                Try
+
+                    Dim allInactive = True
+
+                    ' CacheEntries is read only under [SyncLock]. Any code that changes the list
+                    ' must take the same lock, or For Each throws when the list changes during the
+                    ' loop.
+                    SyncLock Me.[SyncLock]
+
+                        For Each entry As BucketEntry2 In Me.CacheEntries
+
+                            If entry.bep Then
+                                allInactive = False
+                            End If
+
+                        Next
+
+                    End SyncLock
+
+                    ' An empty CacheEntries counts as all inactive, so the log window is hidden in
+                    ' that case too.
+                    If allInactive Then
+                        Try
+
+                            SyncLock Me._logger.vn
+                                Try
+                                    Me._logger.__nb09032d16894e14cc4aad8b9.Visible = False
+                                Catch
+                                End Try
+                            End SyncLock
+
+                        Catch
+
+                        End Try
+                    End If
+
+                Catch ex As Exception
+                    Me._logger.bhm(StringTable.fg(1123829772) + ex.ToString())
+                End Try
+
+
+            End If
+
+        Catch ex As Exception
+            Me._logger.bhm(StringTable.fg(1123830242) + ex.ToString())
+        End Try
+
+    End Sub
+
+    Private Sub OnMinimize(sender As Object, e As EventArgs)
+
+        Try
+            Me._isMinimized = True
+
+            Me.Opacity = 0
+            Me.WindowState = FormWindowState.Minimized
+
+        Catch
+
+        End Try
+
+
+    End Sub
+
+    Private Sub OnMouseDown(sender As Object, e As MouseEventArgs)
+
+        Try
+            ' This stores the negated click point within the control. Adding it to the screen
+            ' cursor position keeps that point under the cursor while dragging.
+            Me._dragOffset = New Point(0 - e.X, 0 - e.Y)
+        Catch
+        End Try
+
+    End Sub
+
+    Private Sub OnMouseMove(sender As Object, e As MouseEventArgs)
+
+        Try
+            If e.Button = Windows.Forms.MouseButtons.Left Then
+                Dim position = MousePosition
+                ' For example, a click at (30, 10) with the cursor at (500, 300) places the form
+                ' at (470, 290).
+                position.Offset(Me._dragOffset.X, Me._dragOffset.Y)
+                MyBase.Location = position
+            End If
+        Catch
+        End Try
+
+    End Sub
+
+    Private Sub RefreshStatusText()
+
+
+        Try
+
+            ' This is marshalled to the UI thread through _onErrorHandler before any control is
+            ' touched.
+            If Me.InvokeRequired Then
+                Me.Invoke(Me._onErrorHandler)
+            Else
+
+                ' The flag is cleared before the scan, so it reflects only this pass. The first
+                ' entry with bep set decides the texts, and the loop stops there.
+                Me._hasActiveEntries = False
+
+                SyncLock Me.[SyncLock]
+
+                    For Each entry As BucketEntry2 In Me.CacheEntries
+                        Try
+                            If entry.bep Then
+                                Me.bbh.Text = Me.Resources.aqc(129).aub
+                                Me.bbq.Text = Me.Resources.aqc(114).aub
+                                Me.bbq.Visible = True
+                                Me._hasActiveEntries = True
+                                Exit For
+                            End If
+                        Catch ex As Exception
+                            Me._logger.bhm(StringTable.fg(1123830224) + ex.ToString())
+                        End Try
+
+                    Next
+
+                End SyncLock
+
+                ' With no active entry, including an empty list, bbq is hidden and _autoRetry is
+                ' switched off.
+                If Not Me._hasActiveEntries Then
+                    Try
+
+                        Me.bbh.Text = Me.Resources.aqc(110).aub
+                        Me.bbq.Text = Me.Resources.aqc(130).aub
+
+                        Me.bbq.Visible = False
+
+                        Me._autoRetry = False
+
+                    Catch ex As Exception
+                        Me._logger.bhm(StringTable.fg(1123830195) + ex.ToString())
+                    End Try
+
+                End If
+
+            End If
+
+        Catch ex As Exception
+            Me._logger.bhm(StringTable.fg(1123830126) + ex.ToString())
+        End Try
+
+    End Sub
+
+#Region "Properties"
+
+#End Region
+
+End Class
