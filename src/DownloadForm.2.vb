@@ -12,10 +12,6 @@ Partial Public NotInheritable Class DownloadForm
 
     Private getLibraryName As String
 
-    <System.Runtime.InteropServices.DllImport("kernel32", EntryPoint:="GetDiskFreeSpaceEx")>
-    Private Shared Function GetDiskFreeSpaceEx(lpDirectoryName As String, ByRef lpFreeBytesAvailable As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Long
-    End Function
-
     ''' <summary>
     ''' Downloads s3Abs into outFile and returns whether it worked. When reDownload is True it only
     ''' lists the bucket. The bucket whose name matches _currentBucket2 gets three attempts first,
@@ -351,9 +347,9 @@ Partial Public NotInheritable Class DownloadForm
             If Me.InvokeRequired Then
                 Me.Invoke(New MethodInvoker(AddressOf RefreshFileList))
             Else
-                ' Drawing of PanelLog is held until ResumeDrawing below, so the list changes show
+                ' Drawing of PanelMain is held until ResumeDrawing below, so the list changes show
                 ' as one redraw.
-                ControlHelper.SuspendDrawing(PanelLog)
+                ControlRedrawHelper.SuspendRedraw(PanelMain)
                 ' LastMessage works as a one-shot command. Empty clears the log, "-" adds a fixed
                 ' entry, and anything else is logged and treated as a finished file name. Only
                 ' that last case clears LastMessage, so "-" stays set and is added again on the
@@ -407,7 +403,7 @@ Partial Public NotInheritable Class DownloadForm
                     ProgressView.LastMessage = String.Empty
                 End If
                 UpdateHorizontalExtent()
-                ControlHelper.ResumeDrawing(PanelLog)
+                ControlRedrawHelper.ResumeRedrawAndRefresh(PanelMain)
             End If
         Catch ex As Exception
             _logger.writeLog(StringTable.GetString(1123835594) & ex.ToString)

@@ -7,8 +7,6 @@ Partial Public NotInheritable Class DownloadForm
 
     Private _sourceUrl As String
 
-    Private Declare Function GetDiskFreeSpaceEx Lib "kernel32" (ByVal directoryName As String, ByRef freeBytesAvailableToCaller As Long, ByRef totalNumberOfbytes As Long, ByRef totalNumberOfFreeBytes As Long) As Long
-
     Private Sub RunTransfers(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Try
             Dim fileSource As String = StringTable.GetString(1123837813)
@@ -84,7 +82,7 @@ Partial Public NotInheritable Class DownloadForm
                             Try
                                 Transferred = DownloadWithRetries(fileSource, destinationFile, False)
                             Catch ex As Exception
-                                _logger.Log("Issue Transfering File" & ex.ToString & " LogData " & FST.LogData.Trim)
+                                _logger.Log("Issue Transfering File" & ex.ToString & " LogData " & downloader.LogData.Trim)
                             End Try
                             If Not Transferred Then
 
@@ -110,8 +108,8 @@ Partial Public NotInheritable Class DownloadForm
                                     Catch
                                     End Try
                                 Else
-                                    ProgressView.TaskMessage = " Error Occurred in Task Process Req. " & FST.ErrorNumber.ToString.Trim
-                                    _logger.Log(StringTable.GetString(1123832149) & CurrentFile & ",  Response Status Code: " & FST.ResponseStatusCode.ToString.Trim & ", " & FST.ResponseStatusDescription.Trim & StringTable.GetString(1123833568) & FST.ErrorNumber.ToString.Trim & StringTable.GetString(1123833542) & FST.ErrorDescription.Trim & StringTable.GetString(1123833507) & Logger.CurrentTask.ToString.Trim)
+                                    ProgressView.TaskMessage = " Error Occurred in Task Process Req. " & downloader.ErrorNumber.ToString.Trim
+                                    _logger.Log(StringTable.GetString(1123832149) & CurrentFile & ",  Response Status Code: " & downloader.ResponseStatusCode.ToString.Trim & ", " & downloader.ResponseStatusDescription.Trim & StringTable.GetString(1123833568) & downloader.ErrorNumber.ToString.Trim & StringTable.GetString(1123833542) & downloader.ErrorDescription.Trim & StringTable.GetString(1123833507) & Logger.CurrentTask.ToString.Trim)
                                 End If
                             Else
                                 ProgressView.TaskMessage = "WIM File Successfully downloaded"
@@ -139,9 +137,9 @@ Partial Public NotInheritable Class DownloadForm
                                 End SyncLock
                                 ' Drawing of PanelMain is held off while SyncHandler subscribers
                                 ' run, then turned back on.
-                                ControlHelper.SuspendDrawing(PanelMain)
+                                ControlRedrawHelper.SuspendRedraw(PanelMain)
                                 RaiseEvent SyncHandler()
-                                ControlHelper.ResumeDrawing(PanelMain)
+                                ControlRedrawHelper.ResumeRedrawAndRefresh(PanelMain)
 
                             End If
                             Try
@@ -288,7 +286,7 @@ Partial Public NotInheritable Class DownloadForm
 
     End Sub
 
-    Private Sub UpdateProgress()
+    Private Sub UpdateProgress() Handles downloader.ProgressChanged
         Try
             If InvokeRequired Then
                 ' Calls that come from the worker thread are passed to the UI thread and then
@@ -298,7 +296,7 @@ Partial Public NotInheritable Class DownloadForm
             End If
             ' Nothing is shown until the transfer reports a total, so the percentage is never
             ' worked out against an unknown size.
-            If FST.BytesTotal > 0 Then
+            If downloader.BytesTotal > 0 Then
                 If Not Me.ProgressPending Then
 
                     Me.ProgressPending = True
@@ -310,7 +308,7 @@ Partial Public NotInheritable Class DownloadForm
                     End Try
                 End If
                 Try
-                    BytesPerFile(CurrentIndex - 1) = CType(FST.BytesTransfered + ResumeOffset, Long)
+                    BytesPerFile(CurrentIndex - 1) = CType(downloader.BytesTransfered + ResumeOffset, Long)
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830504) & ex.ToString)
                 End Try
@@ -318,10 +316,10 @@ Partial Public NotInheritable Class DownloadForm
                 ' ResumeOffset is added to both the done and total counts, so a resumed file shows
                 ' overall progress. For example, 400 MB already present and 100 MB of the
                 ' remaining 600 MB done gives (100 + 400) / (600 + 400) = 50%.
-                Dim roundedPercent As Integer = CType((FST.BytesTransfered + ResumeOffset) / (FST.BytesTotal + ResumeOffset) * 100, Integer)
+                Dim roundedPercent As Integer = CType((downloader.BytesTransfered + ResumeOffset) / (downloader.BytesTotal + ResumeOffset) * 100, Integer)
                 Try
                     ' Sizes here are in decimal megabytes (1,000,000 bytes each).
-                    ProgressView.StatusLabel = roundedPercent & "% " & CType((FST.BytesTransfered + ResumeOffset) / 1000000, Integer).ToString & " MB of " & CType((FST.BytesTotal + ResumeOffset) / 1000000, Integer).ToString & "   "
+                    ProgressView.StatusLabel = roundedPercent & "% " & CType((downloader.BytesTransfered + ResumeOffset) / 1000000, Integer).ToString & " MB of " & CType((downloader.BytesTotal + ResumeOffset) / 1000000, Integer).ToString & "   "
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830516) & ex.ToString)
                 End Try
@@ -337,13 +335,13 @@ Partial Public NotInheritable Class DownloadForm
                     ' place. For example, 4,294,967,296 bytes shows as 4.
                     ProgressView.BytesOfTotalGBs = Resources.GetEntry(121).Text & Math.Round(TotalBytes / 1073741824, 1, MidpointRounding.AwayFromZero) & StringTable.GetString(1123871938)
                     ' CurrentKBpsSpeed / 1000 is shown with two decimals.
-                    ProgressView.Speed = Resources.GetEntry(120).Text & FormatNumber(CType(FST.CurrentKBpsSpeed / 1000, Double), 2) & StringTable.GetString(1123835456)
+                    ProgressView.Speed = Resources.GetEntry(120).Text & FormatNumber(CType(downloader.CurrentKBpsSpeed / 1000, Double), 2) & StringTable.GetString(1123835456)
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830444) & ex.ToString)
                 End Try
                 Try
-                    Dim currentBytesLong As Long = FST.BytesTransfered + ResumeOffset
-                    Dim totalBytesLong As Long = (FST.BytesTotal + ResumeOffset)
+                    Dim currentBytesLong As Long = downloader.BytesTransfered + ResumeOffset
+                    Dim totalBytesLong As Long = (downloader.BytesTotal + ResumeOffset)
                 Catch ex As Exception
                     _logger.Log("Issue converting bytes " & ex.ToString)
                 End Try
@@ -362,10 +360,10 @@ Partial Public NotInheritable Class DownloadForm
         ' Three conditions must hold to start: at least one image is checked, the storage folder
         ' exists, and the worker is idle. Each missing condition has its own message. A busy
         ' worker leaves things as they are without any message.
-        If Me.CheckedListBoxImageSelection.CheckedItems.Count > 0 Then
+        If Me.ListViewFiles.CheckedItems.Count > 0 Then
             If System.IO.Directory.Exists(_logger.StoragePath) Then
                 If Not Me.backgroundWorker1.IsBusy Then
-                    ControlHelper.SuspendDrawing(PanelMain)
+                    ControlRedrawHelper.SuspendRedraw(PanelMain)
                     PanelMain.Cursor = Cursors.AppStarting
                     LastSpeed = 0
                     LastElapsed = 0
@@ -411,7 +409,7 @@ Partial Public NotInheritable Class DownloadForm
                     Me.LabelIsoInfo.Enabled = True
                     Me.LabelIsoInfo.Visible = True
                     Me.buttonCancel.Enabled = False
-                    Me.CheckedListBoxImageSelection.Enabled = False
+                    Me.ListViewFiles.Enabled = False
                     ProgressView.ShowCancel = False
                     ProgressPending = False
                     ' Each event is raised inside its own Try, so a failing subscriber cannot stop
@@ -434,9 +432,11 @@ Partial Public NotInheritable Class DownloadForm
                     ' SelectedItems and SelectedCount must be filled before RunWorkerAsync,
                     ' because RunTransfers iterates them and divides by SelectedCount.
                     LoadSelectedItems()
+                    AddHandler ProgressView.bjx.DownloadFileCompleted, AddressOf bbb
+                    AddHandler ProgressView.bjx.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
                     backgroundWorker1.RunWorkerAsync()
                     _logger.Log(StringTable.GetString(1123830416))
-                    ControlHelper.ResumeDrawing(PanelMain)
+                    ControlRedrawHelper.ResumeRedrawAndRefresh(PanelMain)
                 End If
             Else
                 MessageBoxHelper.Show(Resources.GetEntry(105).Text, Resources.GetEntry(105).Caption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
@@ -460,7 +460,7 @@ Partial Public NotInheritable Class DownloadForm
             ' Each checked item is read as a ListViewItem whose first sub-item holds the file
             ' name. If one item fails, the method returns False and keeps the items added before
             ' it.
-            For Each li In Me.CheckedListBoxImageSelection.CheckedItems
+            For Each li In Me.ListViewFiles.CheckedItems
                 Dim img As DownloadItem2
 
                 Try

@@ -6,13 +6,6 @@ Partial Public NotInheritable Class DownloadForm
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' This returns nonzero on success and fills the three ByRef values in bytes.
-    ''' </summary>
-    <DllImport("kernel32", EntryPoint:="GetDiskFreeSpaceEx")>
-    Private Shared Function GetDiskFreeSpaceEx(ByVal lpDirectoryName As String, ByRef lpFreeBytesAvailable As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Long
-    End Function
-
-    ''' <summary>
     ''' Runs when the transfer worker finishes. Detaches the download handlers, retries when a log entry matches and attempts remain, otherwise restores the controls and reports the result.
     ''' </summary>
     Private Sub OnDownloadCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
@@ -29,7 +22,7 @@ Partial Public NotInheritable Class DownloadForm
         End Try
 
         Try
-            Me._logger.bhm(StringTable.fg(1123830303) + Me.bbl.Text.Trim())
+            Me._logger.bhm(StringTable.fg(1123830303) + Me._errorLabel.Text.Trim())
         Catch
 
         End Try
@@ -39,7 +32,7 @@ Partial Public NotInheritable Class DownloadForm
         If Not Me.ProgressView.bjw Then
 
             'Checks the log entries for a matching line
-            For Each item As Object In Me.__ncdc467f8a5037f2695211c4b.Items
+            For Each item As Object In Me.ListBoxLog.Items
 
                 ' The comparison is made on upper-cased, trimmed text. One matching entry anywhere
                 ' in the list is enough, and the loop still visits every entry.
@@ -71,36 +64,36 @@ Partial Public NotInheritable Class DownloadForm
                     Me._logger.bhm(StringTable.fg(1123830662))
 
                     Try
-                        Me.__n1396f58cefda46952099ff6d.Enabled = True
+                        Me.ButtonShowAllDrivers.Enabled = True
                     Catch
                     End Try
 
                     Try
-                        Me.__n1396f58cefda46952099ff6d.Image = ResourceStrings.BitmapResource06
+                        Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource06
                     Catch
                     End Try
 
                     Try
-                        Me.bbq.Enabled = True
+                        Me.LabelHint.Enabled = True
                     Catch
                     End Try
 
 
                     Try
-                        Me.__n5142c326fc3737a72a6c05f3.Visible = False
-                        Me.__n5142c326fc3737a72a6c05f3.Enabled = True
-                        Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource06
+                        Me.LabelIsoInfo.Visible = False
+                        Me.LabelIsoInfo.Enabled = True
+                        Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource06
                     Catch
                     End Try
 
                     Try
-                        Me.bbn.Enabled = True
-                        Me.__na1dba5761d519d89ed202cc1.Enabled = True
+                        Me.ButtonUseEmerg.Enabled = True
+                        Me.ListViewFiles.Enabled = True
                         Me.IsRunning = False
                     Catch
                     End Try
 
-                    ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+                    ControlRedrawHelper.SuspendRedraw(Me.PanelMain)
 
                     RaiseEvent _errorHandler()
 
@@ -108,9 +101,9 @@ Partial Public NotInheritable Class DownloadForm
 
                     RaiseEvent SyncHandler()
 
-                    ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+                    ControlRedrawHelper.ResumeRedrawAndRefresh(Me.PanelMain)
 
-                    Me.__n86c1ac75f57dc0a0d5af2f7d.Cursor = Cursors.Default
+                    Me.PanelMain.Cursor = Cursors.Default
 
                     Try
                         ' This resets the attempt budget for the next run. From 2, a failing run
@@ -133,24 +126,24 @@ Partial Public NotInheritable Class DownloadForm
 
 
                 Try
-                    Me.__n1396f58cefda46952099ff6d.Enabled = True
-                    Me.__n1396f58cefda46952099ff6d.Image = ResourceStrings.BitmapResource06
+                    Me.ButtonShowAllDrivers.Enabled = True
+                    Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource06
                 Catch
                 End Try
 
                 Try
-                    Me.__n5142c326fc3737a72a6c05f3.Visible = False
-                    Me.__n5142c326fc3737a72a6c05f3.Enabled = True
-                    Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource06
+                    Me.LabelIsoInfo.Visible = False
+                    Me.LabelIsoInfo.Enabled = True
+                    Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource06
                 Catch
                 End Try
 
-                Me.bbn.Enabled = True
-                Me.bbq.Enabled = True
-                Me.__na1dba5761d519d89ed202cc1.Enabled = True
+                Me.ButtonUseEmerg.Enabled = True
+                Me.LabelHint.Enabled = True
+                Me.ListViewFiles.Enabled = True
                 Me.IsRunning = False
 
-                ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+                ControlRedrawHelper.SuspendRedraw(Me.PanelMain)
 
                 RaiseEvent _errorHandler()
 
@@ -158,9 +151,9 @@ Partial Public NotInheritable Class DownloadForm
 
                 RaiseEvent SyncHandler()
 
-                ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+                ControlRedrawHelper.ResumeRedrawAndRefresh(Me.PanelMain)
 
-                Me.__n86c1ac75f57dc0a0d5af2f7d.Cursor = Cursors.Default
+                Me.PanelMain.Cursor = Cursors.Default
 
                 ' Each event is raised in its own Try, so an exception from a StartedHandler
                 ' subscriber is logged and FinishedHandler is still raised.
@@ -215,27 +208,27 @@ Partial Public NotInheritable Class DownloadForm
                                   MessageBoxIcon.Information,
                                   MessageBoxDefaultButton.Button1)
 
-            Me.bbq.Enabled = True
+            Me.LabelHint.Enabled = True
 
-            Me.__n1396f58cefda46952099ff6d.Enabled = True
+            Me.ButtonShowAllDrivers.Enabled = True
 
             Try
-                Me.__n1396f58cefda46952099ff6d.Image = ResourceStrings.BitmapResource06
+                Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource06
             Catch
             End Try
 
             Try
-                Me.__n5142c326fc3737a72a6c05f3.Visible = False
-                Me.__n5142c326fc3737a72a6c05f3.Enabled = True
-                Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource06
+                Me.LabelIsoInfo.Visible = False
+                Me.LabelIsoInfo.Enabled = True
+                Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource06
             Catch
             End Try
 
-            Me.bbn.Enabled = True
-            Me.__na1dba5761d519d89ed202cc1.Enabled = True
+            Me.ButtonUseEmerg.Enabled = True
+            Me.ListViewFiles.Enabled = True
             Me.IsRunning = False
 
-            ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+            ControlRedrawHelper.SuspendRedraw(Me.PanelMain)
 
             RaiseEvent _errorHandler()
 
@@ -243,9 +236,9 @@ Partial Public NotInheritable Class DownloadForm
 
             RaiseEvent SyncHandler()
 
-            ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+            ControlRedrawHelper.ResumeRedrawAndRefresh(Me.PanelMain)
 
-            Me.__n86c1ac75f57dc0a0d5af2f7d.Cursor = Cursors.Default
+            Me.PanelMain.Cursor = Cursors.Default
 
         End If
 
@@ -273,13 +266,13 @@ Partial Public NotInheritable Class DownloadForm
             If answer = MsgBoxResult.Yes Then
 
                 'Lock's the window to prevent other commands being called while process is finishing
-                ControlHelper.ev(Me.__n86c1ac75f57dc0a0d5af2f7d)
+                ControlRedrawHelper.SuspendRedraw(Me.PanelMain)
 
                 Try
                     ' The cancel control is disabled first, so it cannot be used again while the
                     ' abort is in progress.
-                    Me.__n5142c326fc3737a72a6c05f3.Enabled = False
-                    Me.__n5142c326fc3737a72a6c05f3.Image = ResourceStrings.BitmapResource03
+                    Me.LabelIsoInfo.Enabled = False
+                    Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource03
                 Catch
                 End Try
 
@@ -288,12 +281,12 @@ Partial Public NotInheritable Class DownloadForm
                 Try
                     ' The catch is local, so ew below still runs after a failed Abort and the
                     ' window does not stay locked.
-                    Me.__n37198eb40d5c4f69bf443d86.Abort()
+                    Me.downloader.Abort()
                 Catch ex As Exception
                     Me._logger.bhm(StringTable.fg(1123830586) + ex.ToString())
                 End Try
 
-                ControlHelper.ew(Me.__n86c1ac75f57dc0a0d5af2f7d)
+                ControlRedrawHelper.ResumeRedrawAndRefresh(Me.PanelMain)
 
             End If
 
@@ -333,7 +326,7 @@ Partial Public NotInheritable Class DownloadForm
             If Me.ProgressView.bka = True Then
 
                 Try
-                    Me.RetryCount = Me.__n37198eb40d5c4f69bf443d86.SecondsElapsed
+                    Me.RetryCount = Me.downloader.SecondsElapsed
                 Catch
                 End Try
 
@@ -377,7 +370,7 @@ Partial Public NotInheritable Class DownloadForm
 
                 Try
                     'Speed in bytes per second
-                    Me.LastSpeed = Me.__n37198eb40d5c4f69bf443d86.CurrentKBpsSpeed * 1000
+                    Me.LastSpeed = Me.downloader.CurrentKBpsSpeed * 1000
 
                     'Bytes remaining
                     Me.LastElapsed = Me.TotalBytes - Me.BytesPerFile.Sum
@@ -391,14 +384,14 @@ Partial Public NotInheritable Class DownloadForm
                     If Me._elapsedSeconds > 60 Then
 
                         If Me._elapsedSeconds > 3600 Then
-                            Me.ErrorCount = CInt((Me._elapsedSeconds / 3600))
+                            Me.ErrorCount = CInt(Fix(Me._elapsedSeconds / 3600))
                         Else
                             Me.ErrorCount = 0
                         End If
 
-                        ' CInt rounds to the nearest integer rather than truncating. For example,
-                        ' 4000 s gives 4000 / 3600 = 1.11 → 1 hour, then (4000 − 3600) / 60 = 6.67
-                        ' → 7 minutes.
+                        ' The hours are whole hours, and CInt rounds the minutes left to the nearest
+                        ' integer. For example, 4000 s gives 4000 / 3600 = 1.11 → 1 hour, then
+                        ' (4000 − 3600) / 60 = 6.67 → 7 minutes, and 5400 s gives 1 hour 30 minutes.
                         Me.SkippedCount = CInt(((Me._elapsedSeconds - (Me.ErrorCount * 3600)) / 60))
 
                     Else
@@ -485,15 +478,15 @@ Partial Public NotInheritable Class DownloadForm
     Private Sub UpdateHorizontalExtent()
 
         'Widens the horizontal scroll range to fit the last entry
-        If Me.__ncdc467f8a5037f2695211c4b.Items.Count - 1 <> -1 Then
+        If Me.ListBoxLog.Items.Count - 1 <> -1 Then
 
             ' This runs only when the list has at least one entry. The extent is taken from the
             ' width of the newest entry.
             Try
-                Me.__ncdc467f8a5037f2695211c4b.HorizontalScrollbar = True
-                Dim g As Graphics = Me.__ncdc467f8a5037f2695211c4b.CreateGraphics()
-                Dim textWidth As Integer = g.MeasureString(Me.__ncdc467f8a5037f2695211c4b.Items((Me.__ncdc467f8a5037f2695211c4b.Items.Count - 1)).ToString(), Me.__ncdc467f8a5037f2695211c4b.Font).Width
-                Me.__ncdc467f8a5037f2695211c4b.HorizontalExtent = textWidth
+                Me.ListBoxLog.HorizontalScrollbar = True
+                Dim g As Graphics = Me.ListBoxLog.CreateGraphics()
+                Dim textWidth As Integer = g.MeasureString(Me.ListBoxLog.Items((Me.ListBoxLog.Items.Count - 1)).ToString(), Me.ListBoxLog.Font).Width
+                Me.ListBoxLog.HorizontalExtent = textWidth
             Catch ex As Exception
                 Me._logger.bhm(StringTable.fg(1123829888) + ex.ToString())
             End Try
@@ -689,9 +682,9 @@ Partial Public NotInheritable Class DownloadForm
                     For Each entry As BucketEntry2 In Me.CacheEntries
                         Try
                             If entry.bep Then
-                                Me.bbh.Text = Me.Resources.aqc(129).aub
-                                Me.bbq.Text = Me.Resources.aqc(114).aub
-                                Me.bbq.Visible = True
+                                Me.LabelMode.Text = Me.Resources.aqc(129).aub
+                                Me.LabelHint.Text = Me.Resources.aqc(114).aub
+                                Me.LabelHint.Visible = True
                                 Me._hasActiveEntries = True
                                 Exit For
                             End If
@@ -708,10 +701,10 @@ Partial Public NotInheritable Class DownloadForm
                 If Not Me._hasActiveEntries Then
                     Try
 
-                        Me.bbh.Text = Me.Resources.aqc(110).aub
-                        Me.bbq.Text = Me.Resources.aqc(130).aub
+                        Me.LabelMode.Text = Me.Resources.aqc(110).aub
+                        Me.LabelHint.Text = Me.Resources.aqc(130).aub
 
-                        Me.bbq.Visible = False
+                        Me.LabelHint.Visible = False
 
                         Me._autoRetry = False
 
@@ -727,6 +720,23 @@ Partial Public NotInheritable Class DownloadForm
             Me._logger.bhm(StringTable.fg(1123830126) + ex.ToString())
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Set while a download of ProgressView.bjx has stalled; OnTimerTick then ends it with bbb(False).
+    ''' </summary>
+    Private blv As Boolean = False
+
+    Private Sub bbb(sender As Object, e As AsyncCompletedEventArgs)
+        Me.bbb(e.Error Is Nothing AndAlso Not e.Cancelled)
+    End Sub
+
+    ''' <summary>
+    ''' Ends a download of ProgressView.bjx with its result and clears the stall.
+    ''' </summary>
+    Private Sub bbb(ByVal completed As Boolean)
+        Me.blv = False
+        Me.LastResult = completed
     End Sub
 
 #Region "Properties"

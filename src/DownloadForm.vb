@@ -5,41 +5,41 @@ Partial Public NotInheritable Class DownloadForm
     'Required by the Windows Form Designer
     Private _components As System.ComponentModel.IContainer
 
-    Friend WithEvents _scanWorker As System.ComponentModel.BackgroundWorker
+    Friend WithEvents backgroundWorker1 As System.ComponentModel.BackgroundWorker
     Friend WithEvents _refreshTimer As System.Windows.Forms.Timer
-    Friend WithEvents _statusLabel As System.Windows.Forms.Label
-    Friend WithEvents _itemListBox As System.Windows.Forms.ListBox
-    Friend WithEvents _sizeLabel As System.Windows.Forms.Label
-    Friend WithEvents _countLabel As System.Windows.Forms.Label
-    Friend WithEvents _progressBar As System.Windows.Forms.ProgressBar
-    Friend WithEvents _totalProgressBar As System.Windows.Forms.ProgressBar
-    Friend WithEvents _speedLabel As System.Windows.Forms.Label
-    Friend WithEvents _elapsedLabel As System.Windows.Forms.Label
-    Friend WithEvents _remainingLabel As System.Windows.Forms.Label
-    Friend WithEvents _pathLabel As System.Windows.Forms.Label
-    Friend WithEvents _bucketLabel As System.Windows.Forms.Label
-    Friend WithEvents _regionLabel As System.Windows.Forms.Label
-    Friend WithEvents _keyLabel As System.Windows.Forms.Label
-    Friend WithEvents _filesLabel As System.Windows.Forms.Label
-    Friend WithEvents _bytesLabel As System.Windows.Forms.Label
+    Friend WithEvents LabelStatus As System.Windows.Forms.Label
+    Friend WithEvents ListBoxLog As System.Windows.Forms.ListBox
+    Friend WithEvents LabelMode As System.Windows.Forms.Label
+    Friend WithEvents LabelCount As System.Windows.Forms.Label
+    Friend WithEvents ProgressBarFile As System.Windows.Forms.ProgressBar
+    Friend WithEvents ProgressBarTotal As System.Windows.Forms.ProgressBar
+    Friend WithEvents LabelSpeed As System.Windows.Forms.Label
+    Friend WithEvents LabelDetail As System.Windows.Forms.Label
+    Friend WithEvents LabelRemaining As System.Windows.Forms.Label
+    Friend WithEvents LabelFileName As System.Windows.Forms.Label
+    Friend WithEvents LabelSubtitle As System.Windows.Forms.Label
+    Friend WithEvents LabelInfo As System.Windows.Forms.Label
+    Friend WithEvents LabelNote As System.Windows.Forms.Label
+    Friend WithEvents LabelCurrent As System.Windows.Forms.Label
+    Friend WithEvents LabelTotal As System.Windows.Forms.Label
     Friend WithEvents _errorLabel As System.Windows.Forms.Label
-    Friend WithEvents _etaLabel As System.Windows.Forms.Label
-    Friend WithEvents _titleLabel As System.Windows.Forms.Label
+    Friend WithEvents LabelIsoInfo As System.Windows.Forms.Label
+    Friend WithEvents LabelTitle As System.Windows.Forms.Label
     Friend WithEvents _pulseTimer As System.Windows.Forms.Timer
-    Friend WithEvents _downloadItem As DownloadItem
+    Friend WithEvents _downloadItem As DownloadItem2
     Friend WithEvents _settingsStore As SettingsStore
-    Friend WithEvents _leftButton As ProgressSink
-    Friend WithEvents _rightButton As ProgressSink
-    Friend WithEvents _cancelButton As ProgressSink
-    Friend WithEvents _itemPanel As System.Windows.Forms.Panel
-    Friend WithEvents _fileListView As System.Windows.Forms.ListView
+    Friend WithEvents ButtonUseEmerg As ProgressSink
+    Friend WithEvents ButtonShowAllDrivers As ProgressSink
+    Friend WithEvents buttonCancel As ProgressSink
+    Friend WithEvents PanelMain As System.Windows.Forms.Panel
+    Friend WithEvents ListViewFiles As System.Windows.Forms.ListView
     Friend WithEvents _nameColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents _sizeColumn As System.Windows.Forms.ColumnHeader
-    Friend WithEvents _hintLabel As System.Windows.Forms.Label
+    Friend WithEvents LabelHint As System.Windows.Forms.Label
     Friend WithEvents _folderDialog As System.Windows.Forms.FolderBrowserDialog
     Friend WithEvents _toolTip As System.Windows.Forms.ToolTip
     Friend WithEvents _uiTimer As System.Windows.Forms.Timer
-    Friend WithEvents _logoBox As System.Windows.Forms.PictureBox
+    Friend WithEvents PictureBoxInfo As System.Windows.Forms.PictureBox
     Friend WithEvents _iconBox As System.Windows.Forms.PictureBox
     Friend WithEvents _spinnerBox As System.Windows.Forms.PictureBox
     Friend WithEvents _listWorker As System.ComponentModel.BackgroundWorker
@@ -51,7 +51,7 @@ Partial Public NotInheritable Class DownloadForm
     ''' startup path yields "\" instead.
     ''' </summary>
     Private _rootDrive As String = System.Windows.Forms.Application.StartupPath.Substring(0, 1)
-    Private _currentBucket As BucketInfo
+    Private _currentBucket As BucketEntry
     Private _currentPrefix As String
     Private _currentKey As String
     Private _fileCount As Integer
@@ -96,14 +96,14 @@ Partial Public NotInheritable Class DownloadForm
     ''' The VB bound is the upper index, so this holds 14 slots, indices 0 to 13.
     ''' </summary>
     Private BytesPerFile(13) As Long
-    Friend WithEvents _restClient As SprightlySoftAWS.REST
-    Friend WithEvents _listBucket As SprightlySoftAWS.S3.ListBucket
+    Friend WithEvents restS3 As SprightlySoftAWS.REST
+    Friend WithEvents bucketLister As SprightlySoftAWS.S3.ListBucket
     Private SizeByName As Hashtable = New Hashtable
     ''' <summary>
     ''' Assigning a new object to a WithEvents field unhooks its Handles methods from the old object
     ''' and hooks them to the new one. Handlers follow whichever instance the field currently holds.
     ''' </summary>
-    Friend WithEvents _downloadEstimate As SprightlySoftAWS.S3.DownloadEstimate = New SprightlySoftAWS.S3.DownloadEstimate()
+    Friend WithEvents downloader As SprightlySoftAWS.S3.DownloadEstimate = New SprightlySoftAWS.S3.DownloadEstimate()
     Private _isCancelled As Boolean = False
     Private LastResult As Boolean = False
     Private _onStartHandler As StartCallback
@@ -160,6 +160,9 @@ Partial Public NotInheritable Class DownloadForm
     '   [b] A long integer that will get the number of Free Bytes available to the user.
     '   [c] A long integer that will get the total number of Bytes on the disk.
     '   [d] A long integer that will get the total number of Free Bytes on the disk.
+    ''' <summary>
+    ''' This returns nonzero on success and fills the three ByRef values in bytes.
+    ''' </summary>
     <System.Runtime.InteropServices.DllImport("kernel32", EntryPoint:="GetDiskFreeSpaceEx")>
     Private Shared Function GetDiskFreeSpaceEx(
                               ByVal lpszDrive As String, ByRef lpFreeBytesAvailableToCaller As Long,
@@ -192,6 +195,31 @@ Partial Public NotInheritable Class DownloadForm
         ' object.
         Me.[SyncLock] = lockObject
         _isEmbedded = embedded
+        ProgressView = New DownloadState()
+        ' Worker threads reach the window's refresh methods through these callbacks and events.
+        _onFinishHandler = AddressOf UpdateLabels
+        _onProgressHandler = AddressOf UpdateProgressBars
+        _onErrorHandler = AddressOf RefreshStatusText
+        _hideLogCallback = AddressOf HideLogWindow
+        AddHandler FileDoneHandler, AddressOf RefreshFileList
+        AddHandler StartedHandler, AddressOf UpdateLabels
+        AddHandler FinishedHandler, AddressOf UpdateProgressBars
+        AddHandler _errorHandler, AddressOf RefreshStatusText
+        AddHandler SyncHandler, AddressOf HideLogWindow
+    End Sub
+
+    ''' <summary>
+    ''' Fills the image list with one row per cache entry, shows the texts and starts the timer.
+    ''' </summary>
+    Private Sub FillImageList(sender As Object, e As EventArgs)
+        SyncLock Me.[SyncLock]
+            For Each entry As BucketEntry2 In CacheEntries
+                ListViewFiles.Items.Add(entry.FileName)
+            Next
+        End SyncLock
+        UpdateLabels()
+        RefreshStatusText()
+        _refreshTimer.Start()
     End Sub
 
     'Form overrides dispose to clean up the component list.
@@ -207,5 +235,68 @@ Partial Public NotInheritable Class DownloadForm
         Finally
             MyBase.Dispose(disposing)
         End Try
+    End Sub
+    'Required by the Windows Form Designer
+    <System.Diagnostics.DebuggerStepThrough()>
+    Private Sub InitializeComponent()
+        _components = New System.ComponentModel.Container()
+        backgroundWorker1 = New System.ComponentModel.BackgroundWorker() With {.WorkerReportsProgress = True, .WorkerSupportsCancellation = True}
+        _listWorker = New System.ComponentModel.BackgroundWorker()
+        _refreshTimer = New System.Windows.Forms.Timer(_components) With {.Interval = 1000}
+        _pulseTimer = New System.Windows.Forms.Timer(_components)
+        _uiTimer = New System.Windows.Forms.Timer(_components)
+        _toolTip = New System.Windows.Forms.ToolTip(_components)
+        _folderDialog = New System.Windows.Forms.FolderBrowserDialog()
+        _downloadItem = New DownloadItem2()
+        _settingsStore = New SettingsStore()
+        PanelMain = New System.Windows.Forms.Panel() With {.Dock = DockStyle.Fill, .BorderStyle = BorderStyle.FixedSingle}
+        LabelTitle = New System.Windows.Forms.Label() With {.Location = New Point(12, 8), .AutoSize = True, .Font = New Font(Font.FontFamily, 12, FontStyle.Bold)}
+        LabelSubtitle = New System.Windows.Forms.Label() With {.Location = New Point(12, 34), .AutoSize = True}
+        PictureBoxInfo = New System.Windows.Forms.PictureBox() With {.Location = New Point(690, 8), .Size = New Size(20, 20)}
+        _spinnerBox = New System.Windows.Forms.PictureBox() With {.Location = New Point(718, 8), .Size = New Size(20, 20), .BackColor = Color.SteelBlue, .Cursor = Cursors.Hand}
+        _iconBox = New System.Windows.Forms.PictureBox() With {.Location = New Point(746, 8), .Size = New Size(20, 20), .BackColor = Color.IndianRed, .Cursor = Cursors.Hand}
+        ListViewFiles = New System.Windows.Forms.ListView() With {.Location = New Point(12, 60), .Size = New Size(360, 220), .CheckBoxes = True, .View = View.Details, .FullRowSelect = True}
+        _nameColumn = New System.Windows.Forms.ColumnHeader() With {.Text = "Image", .Width = 250}
+        _sizeColumn = New System.Windows.Forms.ColumnHeader() With {.Text = "Size", .Width = 90}
+        ListViewFiles.Columns.AddRange({_nameColumn, _sizeColumn})
+        ListBoxLog = New System.Windows.Forms.ListBox() With {.Location = New Point(384, 60), .Size = New Size(384, 220)}
+        LabelFileName = New System.Windows.Forms.Label() With {.Location = New Point(12, 290), .AutoSize = True}
+        LabelCount = New System.Windows.Forms.Label() With {.Location = New Point(12, 310), .AutoSize = True}
+        LabelStatus = New System.Windows.Forms.Label() With {.Location = New Point(12, 330), .AutoSize = True}
+        LabelDetail = New System.Windows.Forms.Label() With {.Location = New Point(12, 350), .AutoSize = True}
+        LabelCurrent = New System.Windows.Forms.Label() With {.Location = New Point(400, 290), .AutoSize = True}
+        LabelTotal = New System.Windows.Forms.Label() With {.Location = New Point(400, 310), .AutoSize = True}
+        LabelSpeed = New System.Windows.Forms.Label() With {.Location = New Point(400, 330), .AutoSize = True}
+        LabelRemaining = New System.Windows.Forms.Label() With {.Location = New Point(400, 350), .AutoSize = True}
+        ProgressBarFile = New System.Windows.Forms.ProgressBar() With {.Location = New Point(12, 375), .Size = New Size(756, 18)}
+        ProgressBarTotal = New System.Windows.Forms.ProgressBar() With {.Location = New Point(12, 398), .Size = New Size(756, 18)}
+        LabelNote = New System.Windows.Forms.Label() With {.Location = New Point(12, 425), .AutoSize = True}
+        LabelInfo = New System.Windows.Forms.Label() With {.Location = New Point(12, 445), .AutoSize = True}
+        LabelMode = New System.Windows.Forms.Label() With {.Location = New Point(12, 465), .AutoSize = True}
+        LabelHint = New System.Windows.Forms.Label() With {.Location = New Point(12, 485), .AutoSize = True}
+        _errorLabel = New System.Windows.Forms.Label() With {.Location = New Point(400, 425), .AutoSize = True}
+        ButtonUseEmerg = New ProgressSink() With {.Location = New Point(12, 515), .Size = New Size(120, 30)}
+        buttonCancel = New ProgressSink() With {.Location = New Point(140, 515), .Size = New Size(120, 30)}
+        LabelIsoInfo = New System.Windows.Forms.Label() With {.Location = New Point(520, 515), .Size = New Size(120, 30), .Text = "Cancel", .TextAlign = ContentAlignment.MiddleCenter, .BorderStyle = BorderStyle.FixedSingle, .Cursor = Cursors.Hand, .Visible = False}
+        ButtonShowAllDrivers = New ProgressSink() With {.Location = New Point(648, 515), .Size = New Size(120, 30), .Text = "Start"}
+        _toolTip.SetToolTip(_spinnerBox, "Minimize")
+        _toolTip.SetToolTip(_iconBox, "Exit")
+        PanelMain.Controls.AddRange(New Control() {LabelTitle, LabelSubtitle, PictureBoxInfo, _spinnerBox, _iconBox, ListViewFiles, ListBoxLog,
+            LabelFileName, LabelCount, LabelStatus, LabelDetail, LabelCurrent, LabelTotal, LabelSpeed, LabelRemaining, ProgressBarFile, ProgressBarTotal,
+            LabelNote, LabelInfo, LabelMode, LabelHint, _errorLabel, ButtonUseEmerg, buttonCancel, LabelIsoInfo, ButtonShowAllDrivers})
+        Controls.Add(PanelMain)
+        FormBorderStyle = FormBorderStyle.None
+        ClientSize = New Size(780, 560)
+        StartPosition = FormStartPosition.CenterScreen
+        AddHandler Load, AddressOf FillImageList
+        AddHandler ButtonShowAllDrivers.Click, AddressOf OnStartClicked
+        AddHandler LabelIsoInfo.Click, AddressOf ConfirmAndCancel
+        AddHandler _iconBox.Click, AddressOf OnExitClick
+        AddHandler _spinnerBox.Click, AddressOf OnMinimize
+        AddHandler PanelMain.MouseDown, AddressOf OnMouseDown
+        AddHandler PanelMain.MouseMove, AddressOf OnMouseMove
+        AddHandler _refreshTimer.Tick, AddressOf OnTimerTick
+        AddHandler backgroundWorker1.DoWork, AddressOf RunTransfers
+        AddHandler backgroundWorker1.RunWorkerCompleted, AddressOf OnDownloadCompleted
     End Sub
 End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' The buttons of DownloadForm.
+''' </summary>
+Public Class ProgressSink
+	Inherits Button
+End Class
