@@ -347,7 +347,7 @@ Partial Public NotInheritable Class DownloadForm
             If Me.InvokeRequired Then
                 Me.Invoke(New MethodInvoker(AddressOf RefreshFileList))
             Else
-                ' Drawing of PanelMain is held until ResumeDrawing below, so the list changes show
+                ' Drawing of PanelMain is held until ResumeRedrawAndRefresh below, so the list changes show
                 ' as one redraw.
                 ControlRedrawHelper.SuspendRedraw(PanelMain)
                 ' LastMessage works as a one-shot command. Empty clears the log, "-" adds a fixed
