@@ -72,7 +72,7 @@ Partial Public NotInheritable Class DownloadForm
                         ' - 1.
                         CurrentIndex += 1
                         CurrentFile = isoItem.FileName
-                        fileSource = _sourceUrl & isoItem.FileName.Trim
+                        fileSource = _baseText & isoItem.FileName.Trim
                         ' The free-space figure and BytesToMegabytes are compared in the same
                         ' unit, with 1000 of that unit held back. For example, 5000 free and a
                         ' 4200 MB image gives 5000 - 1000 = 4000, which is below 4200, so the
