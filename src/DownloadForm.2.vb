@@ -271,10 +271,14 @@ Partial Public NotInheritable Class DownloadForm
                                                     Case System.Net.HttpStatusCode.InternalServerError
                                                 End Select
                                             Else
-                                                ' Here a cancel or a failed list ends the whole
-                                                ' search. In listing mode this means only the first
-                                                ' other bucket is tried.
-                                                Exit Do
+                                                If reDownload = True Then
+                                                    ' In listing mode a failed list goes straight
+                                                    ' to the next bucket.
+                                                    Exit For
+                                                Else
+                                                    ' After a cancel no other bucket is tried.
+                                                    Exit Do
+                                                End If
                                             End If
                                         Catch ex As Exception
                                             AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Bucket_comments & " " & s3Abs & vbCrLf & ex.ToString)
@@ -372,9 +376,8 @@ Partial Public NotInheritable Class DownloadForm
                     If Not ProgressView.LastMessage.ToLower().Contains(Resources.GetEntry(126).Text.Split(":"c)(0).Trim()) Then
                         Try
                             For Each fileItem In ListViewFiles.Items
-                                ' This uses Contains, so every row whose first column includes the
-                                ' name is unchecked, not only an exact match.
-                                If fileItem.SubItems(0).Text.Trim().Contains(ProgressView.LastMessage.Trim()) Then
+                                ' Only the row whose first column is the name is unchecked.
+                                If fileItem.SubItems(0).Text.Trim() = ProgressView.LastMessage.Trim() Then
                                     If fileItem.Checked Then
                                         fileItem.Checked = False
                                     End If
@@ -389,9 +392,9 @@ Partial Public NotInheritable Class DownloadForm
                                     _logger.writeLog(StringTable.GetString(1123834159) & ex.ToString)
                                 End Try
                                 Try
-                                    ' FindItemWithText matches the first item whose text begins
-                                    ' with the message, so at most one row is removed.
-                                    ListViewFiles.Items.Remove(ListViewFiles.FindItemWithText(ProgressView.LastMessage.Trim()))
+                                    ' FindItemWithText matches the first item whose whole text is
+                                    ' the message, so at most one row is removed.
+                                    ListViewFiles.Items.Remove(ListViewFiles.FindItemWithText(ProgressView.LastMessage.Trim(), False, 0, False))
                                 Catch ex As Exception
                                     _logger.writeLog(StringTable.GetString(1123834120) & ex.ToString)
                                 End Try

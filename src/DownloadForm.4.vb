@@ -395,6 +395,7 @@ Partial Public NotInheritable Class DownloadForm
                         Me.SkippedCount = CInt(((Me._elapsedSeconds - (Me.ErrorCount * 3600)) / 60))
 
                     Else
+                        Me.ErrorCount = 0
                         Me.SkippedCount = 0
                     End If
 
@@ -484,9 +485,10 @@ Partial Public NotInheritable Class DownloadForm
             ' width of the newest entry.
             Try
                 Me.ListBoxLog.HorizontalScrollbar = True
-                Dim g As Graphics = Me.ListBoxLog.CreateGraphics()
-                Dim textWidth As Integer = g.MeasureString(Me.ListBoxLog.Items((Me.ListBoxLog.Items.Count - 1)).ToString(), Me.ListBoxLog.Font).Width
-                Me.ListBoxLog.HorizontalExtent = textWidth
+                Using g As Graphics = Me.ListBoxLog.CreateGraphics()
+                    Dim textWidth As Integer = g.MeasureString(Me.ListBoxLog.Items((Me.ListBoxLog.Items.Count - 1)).ToString(), Me.ListBoxLog.Font).Width
+                    Me.ListBoxLog.HorizontalExtent = textWidth
+                End Using
             Catch ex As Exception
                 Me._logger.bhm(StringTable.fg(1123829888) + ex.ToString())
             End Try

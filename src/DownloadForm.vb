@@ -167,7 +167,7 @@ Partial Public NotInheritable Class DownloadForm
     Private Shared Function GetDiskFreeSpaceEx(
                               ByVal lpszDrive As String, ByRef lpFreeBytesAvailableToCaller As Long,
                                     ByRef lpTotalNumberOfBytes As Long,
-                                    ByRef lpTotalNumberOfFreeBytes As Long) As Long
+                                    ByRef lpTotalNumberOfFreeBytes As Long) As Integer
     End Function
 
 #End Region

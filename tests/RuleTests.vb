@@ -7,7 +7,8 @@ Public Class RuleTests
 
     <Fact>
     Public Sub FileList_LogsFailuresAsTheyAre_PrefixesDoneFiles_AndTakesThemOffTheList()
-        Using h As New Harness()
+        ' The first row's name begins with the done file's name.
+        Using h As New Harness(Sub(s) s.CacheEntries(0).FileName = s.CacheEntries(1).FileName & ".old")
             Dim log = h.Form.ListBoxLog.Items
             h.State.LastMessage = "-"
             h.CallPrivate("RefreshFileList")
@@ -21,13 +22,13 @@ Public Class RuleTests
             Assert.Equal(failed, log(log.Count - 1))
             Assert.True(h.Form.ListViewFiles.Items(1).Checked)
 
-            ' An active entry and auto retry: the done file's row goes.
-            Dim done = h.Settings.CacheEntries(0).FileName
+            ' An active entry and auto retry: the done file's row goes, and only that row.
+            Dim done = h.Settings.CacheEntries(1).FileName
             h.State.FileResult = done
             h.CallPrivate("RefreshFileList")
             Assert.Equal(h.Localizer.GetEntry(127).Text & done, log(log.Count - 1))
-            Assert.Null(h.Form.ListViewFiles.FindItemWithText(done))
-            Assert.Equal(2, h.Form.ListViewFiles.Items.Count)
+            Assert.Equal({h.Settings.CacheEntries(0).FileName, h.Settings.CacheEntries(2).FileName}, h.Form.ListViewFiles.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text))
+            Assert.True(h.Form.ListViewFiles.Items(0).Checked)
 
             h.CallPrivate("RefreshFileList")
             Assert.Equal(0, log.Count)
@@ -44,13 +45,17 @@ Public Class RuleTests
 
     <Theory>
     <InlineData(4000, 1, 7)>
+    <InlineData(6000, 1, 40)>
     <InlineData(90, 0, 2)>
     <InlineData(30, 0, 0)>
     Public Sub TimerTick_SplitsTheTimeLeftIntoHoursAndMinutes(seconds As Long, hours As Integer, minutes As Integer)
         Using h As New Harness()
             h.State.IsStarted = True
-            h.SetField("TotalBytes", seconds * 1000000L)
             GetType(SprightlySoftAWS.S3.DownloadEstimate).GetField("_CurrentKBpsSpeed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(h.Form.downloader, 1000.0)
+            ' An earlier tick saw two hours left.
+            h.SetField("TotalBytes", 7200L * 1000000L)
+            h.CallPrivate("OnTimerTick", Nothing, EventArgs.Empty)
+            h.SetField("TotalBytes", seconds * 1000000L)
             h.CallPrivate("OnTimerTick", Nothing, EventArgs.Empty)
             Assert.Equal(hours, h.Field("ErrorCount"))
             Assert.Equal(minutes, h.Field("SkippedCount"))
