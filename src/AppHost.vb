@@ -25,7 +25,7 @@ Public NotInheritable Class AppHost
 		Dim bucket As BucketEntry = buckets.Find(Function(b) b.getBucket_name = settings.CurrentBucket)
 		Dim lockObject As New Object()
 		Current = New AppHost(logger)
-		logger.__nb09032d16894e14cc4aad8b9.Show()
+		logger.LogWindow.Show()
 		Application.Run(New DownloadForm(logger, localizer, entries, buckets, bucket, lockObject, False))
 	End Sub
 End Class

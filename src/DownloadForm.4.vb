@@ -22,7 +22,7 @@ Partial Public NotInheritable Class DownloadForm
         End Try
 
         Try
-            Me._logger.bhm(StringTable.fg(1123830303) + Me._errorLabel.Text.Trim())
+            Me._logger.Log(StringTable.fg(1123830303) + Me._errorLabel.Text.Trim())
         Catch
 
         End Try
@@ -55,13 +55,13 @@ Partial Public NotInheritable Class DownloadForm
 
                     Me.ProgressView.ald(StringTable.fg(1123834538))
 
-                    Me._logger.bhm(StringTable.fg(1123830733))
+                    Me._logger.Log(StringTable.fg(1123830733))
 
                     Me._isStopping = True
 
                 Else
 
-                    Me._logger.bhm(StringTable.fg(1123830662))
+                    Me._logger.Log(StringTable.fg(1123830662))
 
                     Try
                         Me.ButtonShowAllDrivers.Enabled = True
@@ -160,13 +160,13 @@ Partial Public NotInheritable Class DownloadForm
                 Try
                     RaiseEvent StartedHandler()
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123830598) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123830598) + ex.ToString())
                 End Try
 
                 Try
                     RaiseEvent FinishedHandler()
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123830572) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123830572) + ex.ToString())
                 End Try
 
                 Try
@@ -188,13 +188,13 @@ Partial Public NotInheritable Class DownloadForm
             Try
                 RaiseEvent StartedHandler()
             Catch ex As Exception
-                Me._logger.bhm(StringTable.fg(1123830598) + ex.ToString())
+                Me._logger.Log(StringTable.fg(1123830598) + ex.ToString())
             End Try
 
             Try
                 RaiseEvent FinishedHandler()
             Catch ex As Exception
-                Me._logger.bhm(StringTable.fg(1123830572) + ex.ToString())
+                Me._logger.Log(StringTable.fg(1123830572) + ex.ToString())
             End Try
 
             Try
@@ -283,7 +283,7 @@ Partial Public NotInheritable Class DownloadForm
                     ' window does not stay locked.
                     Me.downloader.Abort()
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123830586) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123830586) + ex.ToString())
                 End Try
 
                 ControlRedrawHelper.ResumeRedrawAndRefresh(Me.PanelMain)
@@ -291,7 +291,7 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
         Catch ex As Exception
-            Me._logger.bhm(StringTable.fg(1123830533) + ex.ToString())
+            Me._logger.Log(StringTable.fg(1123830533) + ex.ToString())
         End Try
 
     End Sub
@@ -440,13 +440,13 @@ Partial Public NotInheritable Class DownloadForm
                 Try
                     RaiseEvent StartedHandler()
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123830598) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123830598) + ex.ToString())
                 End Try
 
                 Try
                     RaiseEvent FinishedHandler()
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123830572) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123830572) + ex.ToString())
                 End Try
 
             End If
@@ -490,7 +490,7 @@ Partial Public NotInheritable Class DownloadForm
                     Me.ListBoxLog.HorizontalExtent = textWidth
                 End Using
             Catch ex As Exception
-                Me._logger.bhm(StringTable.fg(1123829888) + ex.ToString())
+                Me._logger.Log(StringTable.fg(1123829888) + ex.ToString())
             End Try
 
         End If
@@ -509,7 +509,7 @@ Partial Public NotInheritable Class DownloadForm
         Try
             result = GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
         Catch ex As Exception
-            Me._logger.bhm(StringTable.fg(1123829883) + path.ToString() + StringTable.fg(1123876584) + ex.ToString())
+            Me._logger.Log(StringTable.fg(1123829883) + path.ToString() + StringTable.fg(1123876584) + ex.ToString())
         End Try
 
 
@@ -548,10 +548,10 @@ Partial Public NotInheritable Class DownloadForm
             If Me.IsRunning = False Then
 
                 Try
-                    Me._logger.un = False
-                    Me._logger.acb()
+                    Me._logger.IsOpen = False
+                    Me._logger.Close()
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123829806) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123829806) + ex.ToString())
                 End Try
 
 
@@ -598,9 +598,9 @@ Partial Public NotInheritable Class DownloadForm
                     If allInactive Then
                         Try
 
-                            SyncLock Me._logger.vn
+                            SyncLock Me._logger.LogLock
                                 Try
-                                    Me._logger.__nb09032d16894e14cc4aad8b9.Visible = False
+                                    Me._logger.LogWindow.Visible = False
                                 Catch
                                 End Try
                             End SyncLock
@@ -611,14 +611,14 @@ Partial Public NotInheritable Class DownloadForm
                     End If
 
                 Catch ex As Exception
-                    Me._logger.bhm(StringTable.fg(1123829772) + ex.ToString())
+                    Me._logger.Log(StringTable.fg(1123829772) + ex.ToString())
                 End Try
 
 
             End If
 
         Catch ex As Exception
-            Me._logger.bhm(StringTable.fg(1123830242) + ex.ToString())
+            Me._logger.Log(StringTable.fg(1123830242) + ex.ToString())
         End Try
 
     End Sub
@@ -691,7 +691,7 @@ Partial Public NotInheritable Class DownloadForm
                                 Exit For
                             End If
                         Catch ex As Exception
-                            Me._logger.bhm(StringTable.fg(1123830224) + ex.ToString())
+                            Me._logger.Log(StringTable.fg(1123830224) + ex.ToString())
                         End Try
 
                     Next
@@ -711,7 +711,7 @@ Partial Public NotInheritable Class DownloadForm
                         Me._autoRetry = False
 
                     Catch ex As Exception
-                        Me._logger.bhm(StringTable.fg(1123830195) + ex.ToString())
+                        Me._logger.Log(StringTable.fg(1123830195) + ex.ToString())
                     End Try
 
                 End If
@@ -719,7 +719,7 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
         Catch ex As Exception
-            Me._logger.bhm(StringTable.fg(1123830126) + ex.ToString())
+            Me._logger.Log(StringTable.fg(1123830126) + ex.ToString())
         End Try
 
     End Sub

@@ -1,7 +1,6 @@
 ''' <summary>
 ''' The program's log. Each line is time-stamped and goes to Security.log under StoragePath and to
-''' the log window (__nb09032d16894e14cc4aad8b9), under the lock vn. Log and bhm are other names for
-''' writeLog.
+''' the log window, under LogLock. Log is another name for writeLog.
 ''' </summary>
 Public NotInheritable Class Logger
 	''' <summary>
@@ -18,26 +17,26 @@ Public NotInheritable Class Logger
 	''' The cache entries waiting for the rest of the program to image them.
 	''' </summary>
 	Public ReadOnly ImagingTasks As New Queue(Of BucketEntry2)
-	Public un As Boolean = True
-	Public ReadOnly vn As New Object()
-	Public ReadOnly __nb09032d16894e14cc4aad8b9 As New Form() With {.Text = "Log", .Size = New Size(640, 320)}
+	Public IsOpen As Boolean = True
+	Public ReadOnly LogLock As New Object()
+	Public ReadOnly LogWindow As New Form() With {.Text = "Log", .Size = New Size(640, 320)}
 	Private ReadOnly _lines As New ListBox() With {.Dock = DockStyle.Fill, .HorizontalScrollbar = True}
 
 	Public Sub New(ByVal storagePath As String)
 		Me.StoragePath = storagePath
-		__nb09032d16894e14cc4aad8b9.Controls.Add(_lines)
+		LogWindow.Controls.Add(_lines)
 	End Sub
 
 	Public Sub writeLog(ByVal message As String)
 		Dim line As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & message
-		SyncLock vn
+		SyncLock LogLock
 			Try
 				System.IO.File.AppendAllText(System.IO.Path.Combine(StoragePath, "Security.log"), line & Environment.NewLine)
 			Catch
 			End Try
 			' Lines from other threads reach the window through its own thread.
-			If __nb09032d16894e14cc4aad8b9.InvokeRequired Then
-				__nb09032d16894e14cc4aad8b9.BeginInvoke(New Action(Of String)(AddressOf ShowLine), line)
+			If LogWindow.InvokeRequired Then
+				LogWindow.BeginInvoke(New Action(Of String)(AddressOf ShowLine), line)
 			Else
 				ShowLine(line)
 			End If
@@ -45,10 +44,6 @@ Public NotInheritable Class Logger
 	End Sub
 
 	Public Sub Log(ByVal message As String)
-		writeLog(message)
-	End Sub
-
-	Public Sub bhm(ByVal message As String)
 		writeLog(message)
 	End Sub
 
@@ -65,7 +60,7 @@ Public NotInheritable Class Logger
 	''' <summary>
 	''' Called when the program closes: the log window goes with it.
 	''' </summary>
-	Public Sub acb()
-		__nb09032d16894e14cc4aad8b9.Close()
+	Public Sub Close()
+		LogWindow.Close()
 	End Sub
 End Class

@@ -31,7 +31,7 @@ Friend NotInheritable Class Harness
         Logger = New Logger(Settings.StoragePath)
         Localizer = New Localizer(Path.Combine(exeFolder, "language.json"))
         AppHost.Current = New AppHost(Logger)
-        Logger.__nb09032d16894e14cc4aad8b9.Show()
+        Logger.LogWindow.Show()
         Form = New DownloadForm(Logger, Localizer, Settings.CacheEntries, Settings.Buckets, Settings.Buckets.Find(Function(b) b.getBucket_name = Settings.CurrentBucket), New Object(), False)
         Form.Show()
         AddHandler _boxTimer.Tick, AddressOf AnswerBoxes
@@ -101,7 +101,7 @@ Friend NotInheritable Class Harness
     Public Sub Dispose() Implements IDisposable.Dispose
         _boxTimer.Dispose()
         Form.Dispose()
-        Logger.__nb09032d16894e14cc4aad8b9.Dispose()
+        Logger.LogWindow.Dispose()
         Application.DoEvents()
         Try
             Directory.Delete(Folder, True)

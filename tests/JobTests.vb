@@ -11,7 +11,7 @@ Public Class JobTests
             Assert.Equal(h.Settings.CacheEntries.Select(Function(e) e.FileName), h.Form.ListViewFiles.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text))
             Assert.Equal(h.Localizer.GetEntry(117).Text, h.Form.LabelTitle.Text)
             Assert.Equal(h.Localizer.GetEntry(125).Text, h.Form.LabelNote.Text)
-            Assert.True(h.Logger.__nb09032d16894e14cc4aad8b9.Visible)
+            Assert.True(h.Logger.LogWindow.Visible)
         End Using
     End Sub
 
@@ -28,7 +28,7 @@ Public Class JobTests
 
             h.Logger.StoragePath = h.Folder
             ' The worker waits on the log's lock, so the second start finds it busy.
-            SyncLock h.Logger.vn
+            SyncLock h.Logger.LogLock
                 h.Form.ButtonShowAllDrivers.PerformClick()
                 h.CallPrivate("StartTransfer")
             End SyncLock
@@ -66,7 +66,7 @@ Public Class JobTests
     Public Sub Cancel_AskedAndAnsweredYes_EndsTheRunCancelled_AndTheNextRunIsNot()
         Using h As New Harness()
             h.Check(0)
-            SyncLock h.Logger.vn
+            SyncLock h.Logger.LogLock
                 h.Form.ButtonShowAllDrivers.PerformClick()
                 Harness.Raise(h.Form.LabelIsoInfo, "OnClick", EventArgs.Empty)
             End SyncLock
@@ -128,7 +128,7 @@ Public Class JobTests
             h.SetField("IsRunning", False)
             Harness.Raise(h.Form._iconBox, "OnClick", EventArgs.Empty)
             Assert.True(h.Form.IsDisposed)
-            Assert.True(h.Logger.__nb09032d16894e14cc4aad8b9.IsDisposed)
+            Assert.True(h.Logger.LogWindow.IsDisposed)
         End Using
     End Sub
 
@@ -140,7 +140,7 @@ Public Class JobTests
             h.PumpUntil(Function() h.Captions.Count = 1)
             Assert.Equal(h.Localizer.GetEntry(129).Text, h.Form.LabelMode.Text)
             Assert.True(h.Form.LabelHint.Visible)
-            Assert.True(h.Logger.__nb09032d16894e14cc4aad8b9.Visible)
+            Assert.True(h.Logger.LogWindow.Visible)
 
             ' The rest of the program ends the active entry while the next run goes.
             h.Settings.CacheEntries(0).bep = False
@@ -148,7 +148,7 @@ Public Class JobTests
             h.PumpUntil(Function() h.Captions.Count = 2)
             Assert.Equal(h.Localizer.GetEntry(110).Text, h.Form.LabelMode.Text)
             Assert.False(h.Form.LabelHint.Visible)
-            Assert.False(h.Logger.__nb09032d16894e14cc4aad8b9.Visible)
+            Assert.False(h.Logger.LogWindow.Visible)
         End Using
     End Sub
 
