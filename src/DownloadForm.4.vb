@@ -113,8 +113,8 @@ Partial Public NotInheritable Class DownloadForm
                     Catch
                     End Try
 
-                    MessageBoxHelper.apw(Me.Resources.aqc(107).aub,
-                                      Me.Resources.aqc(107).auc,
+                    MessageBoxHelper.Show(Me.Resources.GetEntry(107).Text,
+                                      Me.Resources.GetEntry(107).Caption,
                                       MessageBoxButtons.OK,
                                       MessageBoxIcon.Information,
                                       MessageBoxDefaultButton.Button1)
@@ -174,8 +174,8 @@ Partial Public NotInheritable Class DownloadForm
                 Catch
                 End Try
 
-                MessageBoxHelper.apw(Me.Resources.aqc(107).aub,
-                                      Me.Resources.aqc(107).auc,
+                MessageBoxHelper.Show(Me.Resources.GetEntry(107).Text,
+                                      Me.Resources.GetEntry(107).Caption,
                                       MessageBoxButtons.OK,
                                       MessageBoxIcon.Information,
                                       MessageBoxDefaultButton.Button1)
@@ -202,8 +202,8 @@ Partial Public NotInheritable Class DownloadForm
             Catch
             End Try
 
-            MessageBoxHelper.apw(Me.Resources.aqc(108).aub,
-                                  Me.Resources.aqc(108).auc,
+            MessageBoxHelper.Show(Me.Resources.GetEntry(108).Text,
+                                  Me.Resources.GetEntry(108).Caption,
                                   MessageBoxButtons.OK,
                                   MessageBoxIcon.Information,
                                   MessageBoxDefaultButton.Button1)
@@ -254,8 +254,8 @@ Partial Public NotInheritable Class DownloadForm
 
         Dim answer As MsgBoxResult
 
-        answer = MessageBoxHelper.apw(Me.Resources.aqc(109).aub,
-                           Me.Resources.aqc(109).auc,
+        answer = MessageBoxHelper.Show(Me.Resources.GetEntry(109).Text,
+                           Me.Resources.GetEntry(109).Caption,
                            MessageBoxButtons.YesNo,
                            MessageBoxIcon.Warning,
                            MessageBoxDefaultButton.Button1)
@@ -403,12 +403,12 @@ Partial Public NotInheritable Class DownloadForm
                     ' minutes are shown.
                     If Me.ErrorCount = 0 AndAlso Me.SkippedCount = 0 Then
                         If Regex.IsMatch(CInt(Me._elapsedSeconds).ToString, StringTable.fg(1123830544)) = True Then
-                            Me.ProgressView.akx(Me.Resources.aqc(122).aub & CInt(Me._elapsedSeconds) & StringTable.fg(1123829984))
+                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & CInt(Me._elapsedSeconds) & StringTable.fg(1123829984))
                         End If
                     Else
 
                         If Regex.IsMatch(Me.SkippedCount.ToString, StringTable.fg(1123830544)) = True AndAlso Regex.IsMatch(Me.ErrorCount.ToString, StringTable.fg(1123830544)) = True Then
-                            Me.ProgressView.akx(Me.Resources.aqc(122).aub & Me.ErrorCount & StringTable.fg(1123830011) & Me.SkippedCount & StringTable.fg(1123829966))
+                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & Me.ErrorCount & StringTable.fg(1123830011) & Me.SkippedCount & StringTable.fg(1123829966))
                         End If
 
                     End If
@@ -426,12 +426,12 @@ Partial Public NotInheritable Class DownloadForm
                     ' TimeSpan.Hours is only the 0–23 part, so Days must be tested first.
                     ' Otherwise a run longer than a day would drop the whole days from the text.
                     If elapsed.Days > 0 Then
-                        Me.ProgressView.alb(Me.Resources.aqc(124).aub & String.Format(StringTable.fg(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                        Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.fg(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
                     Else
                         If elapsed.Hours > 0 Then
-                            Me.ProgressView.alb(Me.Resources.aqc(124).aub & String.Format(StringTable.fg(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.fg(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
                         Else
-                            Me.ProgressView.alb(Me.Resources.aqc(124).aub & String.Format(StringTable.fg(1123829936), elapsed.Minutes, elapsed.Seconds))
+                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.fg(1123829936), elapsed.Minutes, elapsed.Seconds))
                         End If
                     End If
                 Catch
@@ -684,8 +684,8 @@ Partial Public NotInheritable Class DownloadForm
                     For Each entry As BucketEntry2 In Me.CacheEntries
                         Try
                             If entry.bep Then
-                                Me.LabelMode.Text = Me.Resources.aqc(129).aub
-                                Me.LabelHint.Text = Me.Resources.aqc(114).aub
+                                Me.LabelMode.Text = Me.Resources.GetEntry(129).Text
+                                Me.LabelHint.Text = Me.Resources.GetEntry(114).Text
                                 Me.LabelHint.Visible = True
                                 Me._hasActiveEntries = True
                                 Exit For
@@ -703,8 +703,8 @@ Partial Public NotInheritable Class DownloadForm
                 If Not Me._hasActiveEntries Then
                     Try
 
-                        Me.LabelMode.Text = Me.Resources.aqc(110).aub
-                        Me.LabelHint.Text = Me.Resources.aqc(130).aub
+                        Me.LabelMode.Text = Me.Resources.GetEntry(110).Text
+                        Me.LabelHint.Text = Me.Resources.GetEntry(130).Text
 
                         Me.LabelHint.Visible = False
 

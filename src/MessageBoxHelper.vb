@@ -2,8 +2,4 @@ Public NotInheritable Class MessageBoxHelper
 	Public Shared Function Show(ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, ByVal defaultButton As MessageBoxDefaultButton) As DialogResult
 		Return MessageBox.Show(text, caption, buttons, icon, defaultButton)
 	End Function
-
-	Public Shared Function apw(ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, ByVal defaultButton As MessageBoxDefaultButton) As DialogResult
-		Return Show(text, caption, buttons, icon, defaultButton)
-	End Function
 End Class
