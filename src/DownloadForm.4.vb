@@ -22,7 +22,7 @@ Partial Public NotInheritable Class DownloadForm
         End Try
 
         Try
-            Me._logger.Log(StringTable.fg(1123830303) + Me._errorLabel.Text.Trim())
+            Me._logger.Log(StringTable.GetString(1123830303) + Me._errorLabel.Text.Trim())
         Catch
 
         End Try
@@ -36,7 +36,7 @@ Partial Public NotInheritable Class DownloadForm
 
                 ' The comparison is made on upper-cased, trimmed text. One matching entry anywhere
                 ' in the list is enough, and the loop still visits every entry.
-                If item.ToString().ToUpper().Trim().Contains(StringTable.fg(1123830783)) Then
+                If item.ToString().ToUpper().Trim().Contains(StringTable.GetString(1123830783)) Then
 
                     hasMatch = True
 
@@ -53,15 +53,15 @@ Partial Public NotInheritable Class DownloadForm
 
                     Me._maxParallel -= 1
 
-                    Me.ProgressView.ald(StringTable.fg(1123834538))
+                    Me.ProgressView.ald(StringTable.GetString(1123834538))
 
-                    Me._logger.Log(StringTable.fg(1123830733))
+                    Me._logger.Log(StringTable.GetString(1123830733))
 
                     Me._isStopping = True
 
                 Else
 
-                    Me._logger.Log(StringTable.fg(1123830662))
+                    Me._logger.Log(StringTable.GetString(1123830662))
 
                     Try
                         Me.ButtonShowAllDrivers.Enabled = True
@@ -160,13 +160,13 @@ Partial Public NotInheritable Class DownloadForm
                 Try
                     RaiseEvent StartedHandler()
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123830598) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123830598) + ex.ToString())
                 End Try
 
                 Try
                     RaiseEvent FinishedHandler()
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123830572) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123830572) + ex.ToString())
                 End Try
 
                 Try
@@ -188,13 +188,13 @@ Partial Public NotInheritable Class DownloadForm
             Try
                 RaiseEvent StartedHandler()
             Catch ex As Exception
-                Me._logger.Log(StringTable.fg(1123830598) + ex.ToString())
+                Me._logger.Log(StringTable.GetString(1123830598) + ex.ToString())
             End Try
 
             Try
                 RaiseEvent FinishedHandler()
             Catch ex As Exception
-                Me._logger.Log(StringTable.fg(1123830572) + ex.ToString())
+                Me._logger.Log(StringTable.GetString(1123830572) + ex.ToString())
             End Try
 
             Try
@@ -283,7 +283,7 @@ Partial Public NotInheritable Class DownloadForm
                     ' window does not stay locked.
                     Me.downloader.Abort()
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123830586) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123830586) + ex.ToString())
                 End Try
 
                 ControlRedrawHelper.ResumeRedrawAndRefresh(Me.PanelMain)
@@ -291,7 +291,7 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
         Catch ex As Exception
-            Me._logger.Log(StringTable.fg(1123830533) + ex.ToString())
+            Me._logger.Log(StringTable.GetString(1123830533) + ex.ToString())
         End Try
 
     End Sub
@@ -340,7 +340,7 @@ Partial Public NotInheritable Class DownloadForm
                     Me._lastBytesSample = Me._bytesDownloaded
                     Me.SpeedTotal = Me._lastBytesSample - Me._lastBytes
 
-                    If Regex.IsMatch(Me.SpeedTotal.ToString, StringTable.fg(1123830544)) = True Then
+                    If Regex.IsMatch(Me.SpeedTotal.ToString, StringTable.GetString(1123830544)) = True Then
                         ' This keeps a sliding window of at most 10 samples by dropping the
                         ' oldest. A value whose text fails the pattern is discarded and does not
                         ' push an older sample out.
@@ -402,13 +402,13 @@ Partial Public NotInheritable Class DownloadForm
                     ' Under a minute, only whole seconds are shown. Otherwise the hours and
                     ' minutes are shown.
                     If Me.ErrorCount = 0 AndAlso Me.SkippedCount = 0 Then
-                        If Regex.IsMatch(CInt(Me._elapsedSeconds).ToString, StringTable.fg(1123830544)) = True Then
-                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & CInt(Me._elapsedSeconds) & StringTable.fg(1123829984))
+                        If Regex.IsMatch(CInt(Me._elapsedSeconds).ToString, StringTable.GetString(1123830544)) = True Then
+                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & CInt(Me._elapsedSeconds) & StringTable.GetString(1123829984))
                         End If
                     Else
 
-                        If Regex.IsMatch(Me.SkippedCount.ToString, StringTable.fg(1123830544)) = True AndAlso Regex.IsMatch(Me.ErrorCount.ToString, StringTable.fg(1123830544)) = True Then
-                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & Me.ErrorCount & StringTable.fg(1123830011) & Me.SkippedCount & StringTable.fg(1123829966))
+                        If Regex.IsMatch(Me.SkippedCount.ToString, StringTable.GetString(1123830544)) = True AndAlso Regex.IsMatch(Me.ErrorCount.ToString, StringTable.GetString(1123830544)) = True Then
+                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & Me.ErrorCount & StringTable.GetString(1123830011) & Me.SkippedCount & StringTable.GetString(1123829966))
                         End If
 
                     End If
@@ -426,12 +426,12 @@ Partial Public NotInheritable Class DownloadForm
                     ' TimeSpan.Hours is only the 0–23 part, so Days must be tested first.
                     ' Otherwise a run longer than a day would drop the whole days from the text.
                     If elapsed.Days > 0 Then
-                        Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.fg(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                        Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
                     Else
                         If elapsed.Hours > 0 Then
-                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.fg(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
                         Else
-                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.fg(1123829936), elapsed.Minutes, elapsed.Seconds))
+                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829936), elapsed.Minutes, elapsed.Seconds))
                         End If
                     End If
                 Catch
@@ -440,13 +440,13 @@ Partial Public NotInheritable Class DownloadForm
                 Try
                     RaiseEvent StartedHandler()
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123830598) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123830598) + ex.ToString())
                 End Try
 
                 Try
                     RaiseEvent FinishedHandler()
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123830572) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123830572) + ex.ToString())
                 End Try
 
             End If
@@ -490,7 +490,7 @@ Partial Public NotInheritable Class DownloadForm
                     Me.ListBoxLog.HorizontalExtent = textWidth
                 End Using
             Catch ex As Exception
-                Me._logger.Log(StringTable.fg(1123829888) + ex.ToString())
+                Me._logger.Log(StringTable.GetString(1123829888) + ex.ToString())
             End Try
 
         End If
@@ -509,7 +509,7 @@ Partial Public NotInheritable Class DownloadForm
         Try
             result = GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
         Catch ex As Exception
-            Me._logger.Log(StringTable.fg(1123829883) + path.ToString() + StringTable.fg(1123876584) + ex.ToString())
+            Me._logger.Log(StringTable.GetString(1123829883) + path.ToString() + StringTable.GetString(1123876584) + ex.ToString())
         End Try
 
 
@@ -518,7 +518,7 @@ Partial Public NotInheritable Class DownloadForm
         If result > 0 Then
             Return CStr(Me.BytesToMegabytes(totalNumberOfFreeBytes))
         Else
-            Return StringTable.fg(1123829846)
+            Return StringTable.GetString(1123829846)
         End If
 
 
@@ -532,7 +532,7 @@ Partial Public NotInheritable Class DownloadForm
             ' Catch falls through and the function returns 0.
             Dim megabytes As Double = bytes / 1024 / 1024
 
-            Return Format(megabytes, StringTable.fg(1123874582))
+            Return Format(megabytes, StringTable.GetString(1123874582))
 
         Catch
         End Try
@@ -551,7 +551,7 @@ Partial Public NotInheritable Class DownloadForm
                     Me._logger.IsOpen = False
                     Me._logger.Close()
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123829806) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123829806) + ex.ToString())
                 End Try
 
 
@@ -611,14 +611,14 @@ Partial Public NotInheritable Class DownloadForm
                     End If
 
                 Catch ex As Exception
-                    Me._logger.Log(StringTable.fg(1123829772) + ex.ToString())
+                    Me._logger.Log(StringTable.GetString(1123829772) + ex.ToString())
                 End Try
 
 
             End If
 
         Catch ex As Exception
-            Me._logger.Log(StringTable.fg(1123830242) + ex.ToString())
+            Me._logger.Log(StringTable.GetString(1123830242) + ex.ToString())
         End Try
 
     End Sub
@@ -691,7 +691,7 @@ Partial Public NotInheritable Class DownloadForm
                                 Exit For
                             End If
                         Catch ex As Exception
-                            Me._logger.Log(StringTable.fg(1123830224) + ex.ToString())
+                            Me._logger.Log(StringTable.GetString(1123830224) + ex.ToString())
                         End Try
 
                     Next
@@ -711,7 +711,7 @@ Partial Public NotInheritable Class DownloadForm
                         Me._autoRetry = False
 
                     Catch ex As Exception
-                        Me._logger.Log(StringTable.fg(1123830195) + ex.ToString())
+                        Me._logger.Log(StringTable.GetString(1123830195) + ex.ToString())
                     End Try
 
                 End If
@@ -719,7 +719,7 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
         Catch ex As Exception
-            Me._logger.Log(StringTable.fg(1123830126) + ex.ToString())
+            Me._logger.Log(StringTable.GetString(1123830126) + ex.ToString())
         End Try
 
     End Sub

@@ -81,7 +81,7 @@ Partial Public NotInheritable Class DownloadForm
     ''' This is built from the startup path, so downloads land under the folder the program runs
     ''' from.
     ''' </summary>
-    Private _downloadFolder As String = System.Windows.Forms.Application.StartupPath & StringTable.fg(1123871536)
+    Private _downloadFolder As String = System.Windows.Forms.Application.StartupPath & StringTable.GetString(1123871536)
     Private _lastBytes As Long = 0
     Private _lastBytesSample As Long = 0
     Private SpeedTotal As Double = 0.0
@@ -141,7 +141,7 @@ Partial Public NotInheritable Class DownloadForm
     Private _keepOpen As Boolean = False
     Private _confirmOverwrite As Boolean = True
     Private _useCache As Boolean = False
-    Private _baseText As String = StringTable.fg(1123837813)
+    Private _baseText As String = StringTable.GetString(1123837813)
     Private CurrentFile As String = String.Empty
 
     Public Event StartedHandler As FailedHandler

@@ -12,7 +12,7 @@ Friend Module ResourceStrings
 	'</summary>
 	Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
 		If Object.ReferenceEquals(resourceMan, Nothing) Then
-			Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.fg(1123816317), GetType(ResourceStrings).Assembly)
+			Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.GetString(1123816317), GetType(ResourceStrings).Assembly)
 			resourceMan = temp
 		End If
 		Return resourceMan
@@ -35,289 +35,289 @@ Friend Module ResourceStrings
 
 	Friend ReadOnly Property ByteResource01() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816304), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816304), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource02() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816267), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816267), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource03() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816281), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816281), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource04() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816233), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816233), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource01() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816249), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816249), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource05() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816222), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816222), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property StringResource01() As String
 		Get
-			Return GetResourceManager().GetString(StringTable.fg(1123815650), resourceCulture)
+			Return GetResourceManager().GetString(StringTable.GetString(1123815650), resourceCulture)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource06() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815675), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815675), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource07() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815626), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815626), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource08() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815593), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815593), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource09() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815556), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815556), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource10() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815522), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815522), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource02() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815509), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815509), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource03() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815461), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815461), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property StringResource02() As String
 		Get
-			Return GetResourceManager().GetString(StringTable.fg(1123815476), resourceCulture)
+			Return GetResourceManager().GetString(StringTable.GetString(1123815476), resourceCulture)
 		End Get
 	End Property
 
 	Friend ReadOnly Property StringResource03() As String
 		Get
-			Return GetResourceManager().GetString(StringTable.fg(1123815428), resourceCulture)
+			Return GetResourceManager().GetString(StringTable.GetString(1123815428), resourceCulture)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource11() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815444), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815444), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource12() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815904), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815904), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource13() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815884), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815884), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource14() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815846), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815846), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property StringResource04() As String
 		Get
-			Return GetResourceManager().GetString(StringTable.fg(1123815858), resourceCulture)
+			Return GetResourceManager().GetString(StringTable.GetString(1123815858), resourceCulture)
 		End Get
 	End Property
 
 	Friend ReadOnly Property StringResource05() As String
 		Get
-			Return GetResourceManager().GetString(StringTable.fg(1123815836), resourceCulture)
+			Return GetResourceManager().GetString(StringTable.GetString(1123815836), resourceCulture)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource15() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815790), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815790), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource16() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815783), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815783), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource04() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815797), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815797), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource17() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815761), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815761), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource18() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815743), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815743), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource19() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815729), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815729), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource20() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123815704), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123815704), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource21() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817191), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817191), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource22() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817205), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817205), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource23() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817158), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817158), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource24() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817175), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817175), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource25() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817148), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817148), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource26() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817094), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817094), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource27() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817110), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817110), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource05() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817085), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817085), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource06() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817034), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817034), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource07() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817040), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817040), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource28() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817023), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817023), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property
 
 	Friend ReadOnly Property BitmapResource08() As System.Drawing.Bitmap
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123816986), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123816986), resourceCulture)
 			Return CType(obj, System.Drawing.Bitmap)
 		End Get
 	End Property
 
 	Friend ReadOnly Property ByteResource29() As Byte()
 		Get
-			Dim obj As Object = GetResourceManager().GetObject(StringTable.fg(1123817459), resourceCulture)
+			Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(1123817459), resourceCulture)
 			Return CType(obj, Byte())
 		End Get
 	End Property

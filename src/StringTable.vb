@@ -3,11 +3,7 @@
 ''' the id itself as text.
 ''' </summary>
 Public NotInheritable Class StringTable
-	Public Shared Function fg(ByVal id As Integer) As String
-		Return id.ToString()
-	End Function
-
 	Public Shared Function GetString(ByVal id As Integer) As String
-		Return fg(id)
+		Return id.ToString()
 	End Function
 End Class

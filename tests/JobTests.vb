@@ -34,7 +34,7 @@ Public Class JobTests
             End SyncLock
             h.PumpUntil(Function() h.Captions.Count = 3)
             Assert.Equal(h.Caption(107), h.Captions(2))
-            Assert.Equal(1, h.LogLines(StringTable.fg(1123830416)))
+            Assert.Equal(1, h.LogLines(StringTable.GetString(1123830416)))
         End Using
     End Sub
 
@@ -81,12 +81,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub Retry_ARunWhoseLogShowsTheErrorMarker_RunsTwiceMore()
-        Using h As New Harness(Sub(s) s.CacheEntries(0).FileName = StringTable.fg(1123830783) & ".wim")
+        Using h As New Harness(Sub(s) s.CacheEntries(0).FileName = StringTable.GetString(1123830783) & ".wim")
             h.Check(0)
             h.Form.ButtonShowAllDrivers.PerformClick()
             h.PumpUntil(Function() h.Captions.Count = 1)
             Assert.Equal({h.Caption(107)}, h.Captions)
-            Assert.Equal(3, h.LogLines(StringTable.fg(1123830416)))
+            Assert.Equal(3, h.LogLines(StringTable.GetString(1123830416)))
             Assert.Equal(2, h.Field("_maxParallel"))
         End Using
     End Sub
@@ -105,7 +105,7 @@ Public Class JobTests
             ' 5,400,000,000 bytes at 1,000,000 bytes a second: 1 hour 30 minutes left.
             Assert.Equal(1, h.Field("ErrorCount"))
             Assert.Equal(30, h.Field("SkippedCount"))
-            Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.fg(1123829931), h.State.DetailText)
+            Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.GetString(1123829931), h.State.DetailText)
             h.PumpUntil(Function() h.Form.LabelDetail.Text = h.State.DetailText, 3)
         End Using
     End Sub

@@ -7,7 +7,7 @@ Public Class PartsTests
     Public Sub FreeSpaceText_FallsBackWhenTheDiskCannotBeAsked()
         Using h As New Harness()
             ' This machine has no kernel32, so the call fails and the fallback text is returned.
-            Assert.Equal(StringTable.fg(1123829846), h.Form.GetFreeSpaceText("/"))
+            Assert.Equal(StringTable.GetString(1123829846), h.Form.GetFreeSpaceText("/"))
         End Using
     End Sub
 

@@ -68,11 +68,11 @@ Public Class RuleTests
             h.State.ImageISODownload = True
             h.SetField("_startTime", DateTime.Now.AddDays(-2))
             h.CallPrivate("OnTimerTick", Nothing, EventArgs.Empty)
-            Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.fg(1123829953), h.State.DetailText)
+            Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.GetString(1123829953), h.State.DetailText)
 
             h.SetField("_startTime", DateTime.Now.AddMinutes(-5))
             h.CallPrivate("OnTimerTick", Nothing, EventArgs.Empty)
-            Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.fg(1123829936), h.State.DetailText)
+            Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.GetString(1123829936), h.State.DetailText)
         End Using
     End Sub
 
