@@ -55,8 +55,8 @@ Partial Public NotInheritable Class DownloadForm
                         End While
                     End If
                     Try
-                        ProgressView.PercentageComplete = 0
-                        ProgressView.TaskComplete = 0
+                        ProgressView.FileProgress = 0
+                        ProgressView.TotalProgress = 0
                     Catch
                     End Try
                     _startTime = System.DateTime.Now()
@@ -93,7 +93,7 @@ Partial Public NotInheritable Class DownloadForm
                                 ' A failed transfer is treated as a cancellation only if the user
                                 ' asked for one. Otherwise the transfer error details are shown
                                 ' and logged.
-                                If ProgressView.CancelPending Then
+                                If ProgressView.IsCancelled Then
 
                                     Try
                                         backgroundWorker1.CancelAsync()
@@ -167,13 +167,13 @@ Partial Public NotInheritable Class DownloadForm
                             ' Double, and CInt then rounds half to even, so 1 of 8 = 12.5 shows as
                             ' 12 and 3 of 4 shows as 75. SelectedCount is not zero here, because
                             ' the loop only runs when items were selected.
-                            ProgressView.CurrentProcess = StringTable.GetString(1123833473) & CStr(CInt(CurrentIndex / SelectedCount * 100)) & "%"
-                            ProgressView.TaskComplete = CInt(CurrentIndex / SelectedCount * 100)
+                            ProgressView.StatusText = StringTable.GetString(1123833473) & CStr(CInt(CurrentIndex / SelectedCount * 100)) & "%"
+                            ProgressView.TotalProgress = CInt(CurrentIndex / SelectedCount * 100)
                         Else
                             ' After a cancellation the bar is forced to 100 so the display reads
                             ' as finished.
-                            ProgressView.CurrentProcess = "100%"
-                            ProgressView.TaskComplete = 100
+                            ProgressView.StatusText = "100%"
+                            ProgressView.TotalProgress = 100
                         End If
 
                         ' Waits while the image's base name is still in a completed list,
@@ -240,11 +240,11 @@ Partial Public NotInheritable Class DownloadForm
                                 _logger.Log("Issue moving background ISO file to foreground" & isoItem.FileName & StringTable.GetString(1123833282) & ex.ToString)
                             End Try
                             Me.LastResult = True
-                            ProgressView.FileResult = isoItem.FileName
+                            ProgressView.LastMessage = isoItem.FileName
                             RaiseEvent FileDoneHandler()
                         Else
                             Me.LastResult = False
-                            ProgressView.FileResult = Resources.GetEntry(126).Text & isoItem.FileName & StringTable.GetString(1123872761) & ProgressView.TaskMessage
+                            ProgressView.LastMessage = Resources.GetEntry(126).Text & isoItem.FileName & StringTable.GetString(1123872761) & ProgressView.TaskMessage
                             RaiseEvent FileDoneHandler()
                         End If
                         ProgressView.TaskMessage = String.Empty
@@ -268,7 +268,7 @@ Partial Public NotInheritable Class DownloadForm
                 ' These flags are cleared whether the loop finished or was cancelled. The staging
                 ' folder is then deleted along with its contents, and any errors are ignored.
                 ProgressView.ImageISODownload = False
-                ProgressView.TaskCompleteFile = False
+                ProgressView.IsStarted = False
                 ProgressView.ImageISODownloadProcess = False
                 Try
                     Directory.Delete(_logger.StoragePath & StringTable.GetString(1123875492), True)
@@ -301,7 +301,7 @@ Partial Public NotInheritable Class DownloadForm
 
                     Me.ProgressPending = True
                     Try
-                        ProgressView.TaskCompleteFile = True
+                        ProgressView.IsStarted = True
                         _logger.Log(StringTable.GetString(1123835520) & CurrentFile)
                     Catch ex As Exception
                         _logger.Log(StringTable.GetString(1123833116) & ex.ToString)
@@ -319,23 +319,23 @@ Partial Public NotInheritable Class DownloadForm
                 Dim roundedPercent As Integer = CType((downloader.BytesTransfered + ResumeOffset) / (downloader.BytesTotal + ResumeOffset) * 100, Integer)
                 Try
                     ' Sizes here are in decimal megabytes (1,000,000 bytes each).
-                    ProgressView.StatusLabel = roundedPercent & "% " & CType((downloader.BytesTransfered + ResumeOffset) / 1000000, Integer).ToString & " MB of " & CType((downloader.BytesTotal + ResumeOffset) / 1000000, Integer).ToString & "   "
+                    ProgressView.CountText = roundedPercent & "% " & CType((downloader.BytesTransfered + ResumeOffset) / 1000000, Integer).ToString & " MB of " & CType((downloader.BytesTotal + ResumeOffset) / 1000000, Integer).ToString & "   "
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830516) & ex.ToString)
                 End Try
                 Try
-                    ProgressView.PercentageComplete = roundedPercent
+                    ProgressView.FileProgress = roundedPercent
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830464) & ex.ToString)
                 End Try
                 Try
-                    ProgressView.TaskStatus = Resources.GetEntry(118).Text & CurrentFile
-                    ProgressView.FileOfTotalFiles = Resources.GetEntry(119).Text & CurrentIndex.ToString & " of " & SelectedCount.ToString
+                    ProgressView.NameText = Resources.GetEntry(118).Text & CurrentFile
+                    ProgressView.CurrentText = Resources.GetEntry(119).Text & CurrentIndex.ToString & " of " & SelectedCount.ToString
                     ' The total uses binary gigabytes (1,073,741,824 bytes each), rounded to one
                     ' place. For example, 4,294,967,296 bytes shows as 4.
-                    ProgressView.BytesOfTotalGBs = Resources.GetEntry(121).Text & Math.Round(TotalBytes / 1073741824, 1, MidpointRounding.AwayFromZero) & StringTable.GetString(1123871938)
+                    ProgressView.TotalText = Resources.GetEntry(121).Text & Math.Round(TotalBytes / 1073741824, 1, MidpointRounding.AwayFromZero) & StringTable.GetString(1123871938)
                     ' CurrentKBpsSpeed / 1000 is shown with two decimals.
-                    ProgressView.Speed = Resources.GetEntry(120).Text & FormatNumber(CType(downloader.CurrentKBpsSpeed / 1000, Double), 2) & StringTable.GetString(1123835456)
+                    ProgressView.SpeedText = Resources.GetEntry(120).Text & FormatNumber(CType(downloader.CurrentKBpsSpeed / 1000, Double), 2) & StringTable.GetString(1123835456)
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830444) & ex.ToString)
                 End Try
@@ -377,14 +377,14 @@ Partial Public NotInheritable Class DownloadForm
                     _speedSamples = New List(Of Double)
                     SpeedTotal = 0
                     PreviousTotal = 0
-                    ProgressView.TaskStatus = Resources.GetEntry(118).Text
-                    ProgressView.StatusLabel = StringTable.GetString(1123837076)
-                    ProgressView.CurrentProcess = Resources.GetEntry(123).Text & StringTable.GetString(1123837076)
-                    ProgressView.StatusCaption = Resources.GetEntry(122).Text
-                    ProgressView.FileOfTotalFiles = Resources.GetEntry(119).Text
-                    ProgressView.BytesOfTotalGBs = Resources.GetEntry(121).Text
-                    ProgressView.Speed = Resources.GetEntry(120).Text
-                    ProgressView.TaskCompleteCaption = Resources.GetEntry(124).Text
+                    ProgressView.NameText = Resources.GetEntry(118).Text
+                    ProgressView.CountText = StringTable.GetString(1123837076)
+                    ProgressView.StatusText = Resources.GetEntry(123).Text & StringTable.GetString(1123837076)
+                    ProgressView.RemainingText = Resources.GetEntry(122).Text
+                    ProgressView.CurrentText = Resources.GetEntry(119).Text
+                    ProgressView.TotalText = Resources.GetEntry(121).Text
+                    ProgressView.SpeedText = Resources.GetEntry(120).Text
+                    ProgressView.DetailText = Resources.GetEntry(124).Text
                     ' Selection and side buttons stay disabled for the whole run, so the list
                     ' cannot change while the worker reads SelectedItems.
                     Me.ButtonUseEmerg.Enabled = False
@@ -410,7 +410,7 @@ Partial Public NotInheritable Class DownloadForm
                     Me.LabelIsoInfo.Visible = True
                     Me.buttonCancel.Enabled = False
                     Me.ListViewFiles.Enabled = False
-                    ProgressView.ShowCancel = False
+                    ProgressView.IsCancelled = False
                     ProgressPending = False
                     ' Each event is raised inside its own Try, so a failing subscriber cannot stop
                     ' the transfer from starting.
@@ -432,8 +432,8 @@ Partial Public NotInheritable Class DownloadForm
                     ' SelectedItems and SelectedCount must be filled before RunWorkerAsync,
                     ' because RunTransfers iterates them and divides by SelectedCount.
                     LoadSelectedItems()
-                    AddHandler ProgressView.bjx.DownloadFileCompleted, AddressOf bbb
-                    AddHandler ProgressView.bjx.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
+                    AddHandler ProgressView.WebClient.DownloadFileCompleted, AddressOf bbb
+                    AddHandler ProgressView.WebClient.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
                     backgroundWorker1.RunWorkerAsync()
                     _logger.Log(StringTable.GetString(1123830416))
                     ControlRedrawHelper.ResumeRedrawAndRefresh(PanelMain)

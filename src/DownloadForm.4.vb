@@ -14,10 +14,10 @@ Partial Public NotInheritable Class DownloadForm
 
         Try
             ' The download events are detached before anything else, so no further progress or
-            ' completion callbacks from bjx reach this form while it resets. A failure to detach
+            ' completion callbacks from WebClient reach this form while it resets. A failure to detach
             ' is ignored and does not stop the rest of the handler.
-            RemoveHandler Me.ProgressView.bjx.DownloadFileCompleted, AddressOf bbb
-            RemoveHandler Me.ProgressView.bjx.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
+            RemoveHandler Me.ProgressView.WebClient.DownloadFileCompleted, AddressOf bbb
+            RemoveHandler Me.ProgressView.WebClient.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
         Catch
         End Try
 
@@ -27,9 +27,9 @@ Partial Public NotInheritable Class DownloadForm
 
         End Try
 
-        ' When bjw is set, the log is not inspected and no retry is queued. The controls are
+        ' When IsCancelled is set, the log is not inspected and no retry is queued. The controls are
         ' restored and message 108 is shown instead of 107.
-        If Not Me.ProgressView.bjw Then
+        If Not Me.ProgressView.IsCancelled Then
 
             'Checks the log entries for a matching line
             For Each item As Object In Me.ListBoxLog.Items
@@ -53,7 +53,7 @@ Partial Public NotInheritable Class DownloadForm
 
                     Me._maxParallel -= 1
 
-                    Me.ProgressView.ald(StringTable.GetString(1123834538))
+                    Me.ProgressView.StatusText = StringTable.GetString(1123834538)
 
                     Me._logger.Log(StringTable.GetString(1123830733))
 
@@ -276,11 +276,11 @@ Partial Public NotInheritable Class DownloadForm
                 Catch
                 End Try
 
-                Me.ProgressView.akt(True)
+                Me.ProgressView.IsCancelled = True
 
                 Try
-                    ' The catch is local, so ew below still runs after a failed Abort and the
-                    ' window does not stay locked.
+                    ' The catch is local, so ResumeRedrawAndRefresh below still runs after a failed
+                    ' Abort and the window does not stay locked.
                     Me.downloader.Abort()
                 Catch ex As Exception
                     Me._logger.Log(StringTable.GetString(1123830586) + ex.ToString())
@@ -307,15 +307,11 @@ Partial Public NotInheritable Class DownloadForm
             'instead, unlike all other filesize checks, we manually add a certain amount of bytes to simulate (actual) completion
             'just in case we need to break outa timings loop
 
-            Dim state As DownloadState
-
-            If Me.ProgressView.bkb = True Then
+            If Me.ProgressView.ImageISODownloadProcess = True Then
 
                 Try
 
-                    state = Me.ProgressView
-
-                    state.akt(state.bjy + 1000)
+                    Me.ProgressView.ProgressValue += 1000
 
                 Catch
                 End Try
@@ -323,7 +319,7 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
             'Updates the speed and remaining time while downloading
-            If Me.ProgressView.bka = True Then
+            If Me.ProgressView.IsStarted = True Then
 
                 Try
                     Me.RetryCount = Me.downloader.SecondsElapsed
@@ -403,12 +399,12 @@ Partial Public NotInheritable Class DownloadForm
                     ' minutes are shown.
                     If Me.ErrorCount = 0 AndAlso Me.SkippedCount = 0 Then
                         If Regex.IsMatch(CInt(Me._elapsedSeconds).ToString, StringTable.GetString(1123830544)) = True Then
-                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & CInt(Me._elapsedSeconds) & StringTable.GetString(1123829984))
+                            Me.ProgressView.RemainingText = Me.Resources.GetEntry(122).Text & CInt(Me._elapsedSeconds) & StringTable.GetString(1123829984)
                         End If
                     Else
 
                         If Regex.IsMatch(Me.SkippedCount.ToString, StringTable.GetString(1123830544)) = True AndAlso Regex.IsMatch(Me.ErrorCount.ToString, StringTable.GetString(1123830544)) = True Then
-                            Me.ProgressView.akx(Me.Resources.GetEntry(122).Text & Me.ErrorCount & StringTable.GetString(1123830011) & Me.SkippedCount & StringTable.GetString(1123829966))
+                            Me.ProgressView.RemainingText = Me.Resources.GetEntry(122).Text & Me.ErrorCount & StringTable.GetString(1123830011) & Me.SkippedCount & StringTable.GetString(1123829966)
                         End If
 
                     End If
@@ -419,19 +415,19 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
             'Has file completed the download and saving process?
-            If Me.ProgressView.bkc = True Then
+            If Me.ProgressView.ImageISODownload = True Then
 
                 Try
                     Dim elapsed As TimeSpan = DateTime.Now.Subtract(Me._startTime)
                     ' TimeSpan.Hours is only the 0–23 part, so Days must be tested first.
                     ' Otherwise a run longer than a day would drop the whole days from the text.
                     If elapsed.Days > 0 Then
-                        Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                        Me.ProgressView.DetailText = Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829953), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds)
                     Else
                         If elapsed.Hours > 0 Then
-                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds))
+                            Me.ProgressView.DetailText = Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829931), elapsed.Hours, elapsed.Minutes, elapsed.Seconds)
                         Else
-                            Me.ProgressView.alb(Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829936), elapsed.Minutes, elapsed.Seconds))
+                            Me.ProgressView.DetailText = Me.Resources.GetEntry(124).Text & String.Format(StringTable.GetString(1123829936), elapsed.Minutes, elapsed.Seconds)
                         End If
                     End If
                 Catch
@@ -698,7 +694,7 @@ Partial Public NotInheritable Class DownloadForm
 
                 End SyncLock
 
-                ' With no active entry, including an empty list, bbq is hidden and _autoRetry is
+                ' With no active entry, including an empty list, LabelHint is hidden and _autoRetry is
                 ' switched off.
                 If Not Me._hasActiveEntries Then
                     Try
@@ -725,7 +721,7 @@ Partial Public NotInheritable Class DownloadForm
     End Sub
 
     ''' <summary>
-    ''' Set while a download of ProgressView.bjx has stalled; OnTimerTick then ends it with bbb(False).
+    ''' Set while a download of ProgressView.WebClient has stalled; OnTimerTick then ends it with bbb(False).
     ''' </summary>
     Private blv As Boolean = False
 
@@ -734,7 +730,7 @@ Partial Public NotInheritable Class DownloadForm
     End Sub
 
     ''' <summary>
-    ''' Ends a download of ProgressView.bjx with its result and clears the stall.
+    ''' Ends a download of ProgressView.WebClient with its result and clears the stall.
     ''' </summary>
     Private Sub bbb(ByVal completed As Boolean)
         Me.blv = False

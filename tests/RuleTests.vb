@@ -17,14 +17,14 @@ Public Class RuleTests
 
             h.Check(0, 1)
             Dim failed = h.Localizer.GetEntry(126).Text & h.Settings.CacheEntries(1).FileName
-            h.State.FileResult = failed
+            h.State.LastMessage = failed
             h.CallPrivate("RefreshFileList")
             Assert.Equal(failed, log(log.Count - 1))
             Assert.True(h.Form.ListViewFiles.Items(1).Checked)
 
             ' An active entry and auto retry: the done file's row goes, and only that row.
             Dim done = h.Settings.CacheEntries(1).FileName
-            h.State.FileResult = done
+            h.State.LastMessage = done
             h.CallPrivate("RefreshFileList")
             Assert.Equal(h.Localizer.GetEntry(127).Text & done, log(log.Count - 1))
             Assert.Equal({h.Settings.CacheEntries(0).FileName, h.Settings.CacheEntries(2).FileName}, h.Form.ListViewFiles.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text))
@@ -36,7 +36,7 @@ Public Class RuleTests
         Using h As New Harness(Sub(s) s.CacheEntries.ForEach(Sub(e) e.bep = False))
             ' No active entry: the row stays, unchecked.
             h.Check(0)
-            h.State.FileResult = h.Settings.CacheEntries(0).FileName
+            h.State.LastMessage = h.Settings.CacheEntries(0).FileName
             h.CallPrivate("RefreshFileList")
             Assert.Equal(3, h.Form.ListViewFiles.Items.Count)
             Assert.False(h.Form.ListViewFiles.Items(0).Checked)
