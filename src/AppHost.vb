@@ -22,7 +22,7 @@ Public NotInheritable Class AppHost
 		Dim localizer As New Localizer(System.IO.Path.Combine(folder, "language.json"))
 		Dim entries As List(Of BucketEntry2) = settings.CacheEntries
 		Dim buckets As List(Of BucketEntry) = settings.Buckets
-		Dim bucket As BucketEntry = buckets.Find(Function(b) b.getBucket_name = settings.CurrentBucket)
+		Dim bucket As BucketEntry = buckets.Find(Function(b) b.Name = settings.CurrentBucket)
 		Dim lockObject As New Object()
 		Current = New AppHost(logger)
 		logger.LogWindow.Show()

@@ -14,8 +14,8 @@ Partial Public NotInheritable Class DownloadForm
 
     ''' <summary>
     ''' Downloads s3Abs into outFile and returns whether it worked. When reDownload is True it only
-    ''' lists the bucket. The bucket whose name matches _currentBucket2 gets three attempts first,
-    ''' then the other buckets in _buckets get three attempts each. _currentBucket2 must match an
+    ''' lists the bucket. The bucket whose name matches _currentBucket gets three attempts first,
+    ''' then the other buckets in _buckets get three attempts each. _currentBucket must match an
     ''' entry of _buckets by name. If it does not, or if _buckets is empty, no branch makes an
     ''' attempt or sets bucketsLeft, and the Do loop keeps running.
     ''' </summary>
@@ -41,7 +41,7 @@ Partial Public NotInheritable Class DownloadForm
 
         Do Until bucketsLeft = True
             For Each item In _buckets
-                If item.getBucket_name = _currentBucket2.getBucket_name AndAlso downloadFail = False Then
+                If item.Name = _currentBucket.Name AndAlso downloadFail = False Then
                     Try
                         For t = 1 To 3
                             ' SecurityProtocol is process-wide, so this setting applies to every
@@ -72,7 +72,7 @@ Partial Public NotInheritable Class DownloadForm
                                             Try
                                                 restS3 = New SprightlySoftAWS.REST
                                                 'get header information
-                                                getUrl = restS3.BuildS3RequestURL(True, StringTable.GetString(1123874909), item.getBucket_name, s3Abs, String.Empty)
+                                                getUrl = restS3.BuildS3RequestURL(True, StringTable.GetString(1123874909), item.Name, s3Abs, String.Empty)
                                                 getMethod = StringTable.GetString(1123834613)
                                                 getHeaders = New Dictionary(Of String, String)
                                                 getHeaders.Add("Date", DateTime.UtcNow.ToString("R"))
@@ -80,7 +80,7 @@ Partial Public NotInheritable Class DownloadForm
                                                 ' because the authorization value is computed from
                                                 ' the headers passed. Authorization is added
                                                 ' afterwards.
-                                                getAuth = restS3.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket2.getS3senderKey, _currentBucket2.getS3secretKey)
+                                                getAuth = restS3.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket.AccessKey, _currentBucket.SecretKey)
                                                 getHeaders.Add("Authorization", getAuth)
                                                 request_success = restS3.MakeRequest(getUrl, getMethod, getHeaders, String.Empty)
                                                 If request_success = True Then
@@ -123,11 +123,11 @@ Partial Public NotInheritable Class DownloadForm
                                     '******************************************************************************************
                                     ' Download file from aws 
                                     '******************************************************************************************
-                                    getUrl = downloader.BuildS3RequestURL(True, StringTable.GetString(1123874909), item.getBucket_name, s3Abs, String.Empty)
+                                    getUrl = downloader.BuildS3RequestURL(True, StringTable.GetString(1123874909), item.Name, s3Abs, String.Empty)
                                     getMethod = "GET"
                                     getHeaders = New Dictionary(Of String, String)
                                     getHeaders.Add("Date", DateTime.UtcNow.ToString("R"))
-                                    getAuth = downloader.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket2.getS3senderKey, _currentBucket2.getS3secretKey)
+                                    getAuth = downloader.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket.AccessKey, _currentBucket.SecretKey)
                                     getHeaders.Add("Authorization", getAuth)
                                     ' Range is added after the authorization value is computed, so
                                     ' it is not among the headers passed for signing. It is sent
@@ -137,7 +137,7 @@ Partial Public NotInheritable Class DownloadForm
                                 Else
                                     ' In listing mode nothing is written to outFile, and the
                                     ' listing result alone counts as success.
-                                    download_success = bucketLister.ListBucket(True, StringTable.GetString(1123874909), item.getBucket_name, getPrefix, getLibraryName, _currentBucket2.getS3senderKey, _currentBucket2.getS3secretKey)
+                                    download_success = bucketLister.ListBucket(True, StringTable.GetString(1123874909), item.Name, getPrefix, getLibraryName, _currentBucket.AccessKey, _currentBucket.SecretKey)
                                 End If
                                 If download_success = True Then
                                     Exit Do
@@ -145,7 +145,7 @@ Partial Public NotInheritable Class DownloadForm
                                 If ProgressView.IsCancelled = False AndAlso reDownload = False Then
                                     ' This is logged only for a real download that was not
                                     ' cancelled.
-                                    AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & item.Bucket_comments & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
+                                    AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & item.Comment & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
                                     Select Case downloader.ResponseStatusCode
                                         Case System.Net.HttpStatusCode.InternalServerError
                                     End Select
@@ -162,7 +162,7 @@ Partial Public NotInheritable Class DownloadForm
                                     End If
                                 End If
                             Catch ex As Exception
-                                AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & item.Bucket_comments & " " & s3Abs & vbCrLf & ex.ToString)
+                                AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & item.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                             End Try
 
                             ' This pause runs after every failed or throwing attempt, including
@@ -178,12 +178,12 @@ Partial Public NotInheritable Class DownloadForm
                         ' From here on, every other item of the outer loop takes the Else branch.
                         downloadFail = True
                     Catch ex As Exception
-                        AppHost.Current.getLogger.writeLog(StringTable.GetString(1123834693) & item.Bucket_comments & " " & s3Abs & vbCrLf & ex.ToString)
+                        AppHost.Current.getLogger.writeLog(StringTable.GetString(1123834693) & item.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                     End Try
                 Else
                     If downloadFail = True Then
                         For Each entry In _buckets
-                            If entry.getBucket_name <> _currentBucket2.getBucket_name Then
+                            If entry.Name <> _currentBucket.Name Then
                                 Try
                                     For t = 1 To 3  'retry downloading file 3 times
                                         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or System.Net.SecurityProtocolType.Tls11 Or System.Net.SecurityProtocolType.Tls12
@@ -208,14 +208,14 @@ Partial Public NotInheritable Class DownloadForm
                                                         Try
                                                             restS3 = New SprightlySoftAWS.REST
                                                             'get header information
-                                                            getUrl = restS3.BuildS3RequestURL(True, StringTable.GetString(1123874909), entry.getBucket_name, s3Abs, String.Empty)
+                                                            getUrl = restS3.BuildS3RequestURL(True, StringTable.GetString(1123874909), entry.Name, s3Abs, String.Empty)
                                                             getMethod = StringTable.GetString(1123834613)
                                                             getHeaders = New Dictionary(Of String, String)
                                                             getHeaders.Add("Date", DateTime.UtcNow.ToString("R"))
-                                                            ' The keys still come from _currentBucket2, not from
+                                                            ' The keys still come from _currentBucket, not from
                                                             ' entry, so every fallback bucket must accept the
                                                             ' same keys.
-                                                            getAuth = restS3.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket2.getS3senderKey, _currentBucket2.getS3secretKey)
+                                                            getAuth = restS3.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket.AccessKey, _currentBucket.SecretKey)
                                                             getHeaders.Add("Authorization", getAuth)
                                                             request_success = restS3.MakeRequest(getUrl, getMethod, getHeaders, String.Empty)
                                                             If request_success = True Then
@@ -248,25 +248,25 @@ Partial Public NotInheritable Class DownloadForm
                                                 '******************************************************************************************
                                                 ' Download file from aws 
                                                 '******************************************************************************************
-                                                getUrl = downloader.BuildS3RequestURL(True, StringTable.GetString(1123874909), entry.getBucket_name, s3Abs, String.Empty)
+                                                getUrl = downloader.BuildS3RequestURL(True, StringTable.GetString(1123874909), entry.Name, s3Abs, String.Empty)
                                                 getMethod = "GET"
                                                 getHeaders = New Dictionary(Of String, String)
                                                 getHeaders.Add("Date", DateTime.UtcNow.ToString("R"))
-                                                getAuth = downloader.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket2.getS3senderKey, _currentBucket2.getS3secretKey)
+                                                getAuth = downloader.GetS3AuthorizationValue(getUrl, getMethod, getHeaders, _currentBucket.AccessKey, _currentBucket.SecretKey)
                                                 getHeaders.Add("Authorization", getAuth)
                                                 If replace_file = True AndAlso headerRange <> String.Empty Then getHeaders.Add("Range", headerRange)
                                                 download_success = downloader.DownloadFile(getUrl, getMethod, getHeaders, outFile, replace_file)
                                             Else
-                                                download_success = bucketLister.ListBucket(True, StringTable.GetString(1123874909), entry.getBucket_name, getPrefix, getLibraryName, _currentBucket2.getS3senderKey, _currentBucket2.getS3secretKey)
+                                                download_success = bucketLister.ListBucket(True, StringTable.GetString(1123874909), entry.Name, getPrefix, getLibraryName, _currentBucket.AccessKey, _currentBucket.SecretKey)
                                             End If
                                             If download_success = True Then
                                                 ' Later calls start from the bucket that worked.
-                                                _currentBucket2 = entry
-                                                AppHost.Current.getLogger.writeLog("Switching file sources to: " & entry.Bucket_comments)
+                                                _currentBucket = entry
+                                                AppHost.Current.getLogger.writeLog("Switching file sources to: " & entry.Comment)
                                                 Exit Do
                                             End If
                                             If ProgressView.IsCancelled = False AndAlso reDownload = False Then
-                                                AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Bucket_comments & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
+                                                AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
                                                 Select Case downloader.ResponseStatusCode
                                                     Case System.Net.HttpStatusCode.InternalServerError
                                                 End Select
@@ -281,7 +281,7 @@ Partial Public NotInheritable Class DownloadForm
                                                 End If
                                             End If
                                         Catch ex As Exception
-                                            AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Bucket_comments & " " & s3Abs & vbCrLf & ex.ToString)
+                                            AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                                         End Try
 
                                         Threading.Thread.Sleep(i3) 'sleep for 3 seconds
@@ -292,7 +292,7 @@ Partial Public NotInheritable Class DownloadForm
                                     End If
                                     downloadFail = True
                                 Catch ex As Exception
-                                    AppHost.Current.getLogger.writeLog(StringTable.GetString(1123834266) & entry.Bucket_comments & " " & s3Abs & vbCrLf & ex.ToString)
+                                    AppHost.Current.getLogger.writeLog(StringTable.GetString(1123834266) & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                                 End Try
                             End If
                         Next

@@ -581,7 +581,7 @@ Partial Public NotInheritable Class DownloadForm
 
                         For Each entry As BucketEntry2 In Me.CacheEntries
 
-                            If entry.bep Then
+                            If entry.Active Then
                                 allInactive = False
                             End If
 
@@ -672,14 +672,14 @@ Partial Public NotInheritable Class DownloadForm
             Else
 
                 ' The flag is cleared before the scan, so it reflects only this pass. The first
-                ' entry with bep set decides the texts, and the loop stops there.
+                ' active entry decides the texts, and the loop stops there.
                 Me._hasActiveEntries = False
 
                 SyncLock Me.[SyncLock]
 
                     For Each entry As BucketEntry2 In Me.CacheEntries
                         Try
-                            If entry.bep Then
+                            If entry.Active Then
                                 Me.LabelMode.Text = Me.Resources.GetEntry(129).Text
                                 Me.LabelHint.Text = Me.Resources.GetEntry(114).Text
                                 Me.LabelHint.Visible = True

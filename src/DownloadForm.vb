@@ -51,7 +51,6 @@ Partial Public NotInheritable Class DownloadForm
     ''' startup path yields "\" instead.
     ''' </summary>
     Private _rootDrive As String = System.Windows.Forms.Application.StartupPath.Substring(0, 1)
-    Private _currentBucket As BucketEntry
     Private _currentPrefix As String
     Private _currentKey As String
     Private _fileCount As Integer
@@ -130,7 +129,7 @@ Partial Public NotInheritable Class DownloadForm
     Private _isMinimized As Boolean = False
     Private _limitKBps As Single = 15000.0F
     Private _buckets As List(Of BucketEntry)
-    Private _currentBucket2 As BucketEntry
+    Private _currentBucket As BucketEntry
     Private ResumeOffset As Long = 0
     Private _remoteFileSize As Long = 0
     ''' <summary>
@@ -189,7 +188,7 @@ Partial Public NotInheritable Class DownloadForm
         ' copies. Changes made on either side are visible to both.
         CacheEntries = entries
         _buckets = buckets
-        _currentBucket2 = bucket
+        _currentBucket = bucket
         ' SyncLock is a keyword, so the field needs brackets. This lock comes from the caller and
         ' is separate from _syncLock, so it only serializes work with code that holds the same
         ' object.

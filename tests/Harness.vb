@@ -32,7 +32,7 @@ Friend NotInheritable Class Harness
         Localizer = New Localizer(Path.Combine(exeFolder, "language.json"))
         AppHost.Current = New AppHost(Logger)
         Logger.LogWindow.Show()
-        Form = New DownloadForm(Logger, Localizer, Settings.CacheEntries, Settings.Buckets, Settings.Buckets.Find(Function(b) b.getBucket_name = Settings.CurrentBucket), New Object(), False)
+        Form = New DownloadForm(Logger, Localizer, Settings.CacheEntries, Settings.Buckets, Settings.Buckets.Find(Function(b) b.Name = Settings.CurrentBucket), New Object(), False)
         Form.Show()
         AddHandler _boxTimer.Tick, AddressOf AnswerBoxes
         _boxTimer.Start()

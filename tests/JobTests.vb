@@ -143,7 +143,7 @@ Public Class JobTests
             Assert.True(h.Logger.LogWindow.Visible)
 
             ' The rest of the program ends the active entry while the next run goes.
-            h.Settings.CacheEntries(0).bep = False
+            h.Settings.CacheEntries(0).Active = False
             h.Form.ButtonShowAllDrivers.PerformClick()
             h.PumpUntil(Function() h.Captions.Count = 2)
             Assert.Equal(h.Localizer.GetEntry(110).Text, h.Form.LabelMode.Text)

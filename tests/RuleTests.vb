@@ -33,7 +33,7 @@ Public Class RuleTests
             h.CallPrivate("RefreshFileList")
             Assert.Equal(0, log.Count)
         End Using
-        Using h As New Harness(Sub(s) s.CacheEntries.ForEach(Sub(e) e.bep = False))
+        Using h As New Harness(Sub(s) s.CacheEntries.ForEach(Sub(e) e.Active = False))
             ' No active entry: the row stays, unchecked.
             h.Check(0)
             h.State.LastMessage = h.Settings.CacheEntries(0).FileName
