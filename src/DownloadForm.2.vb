@@ -37,7 +37,7 @@ Partial Public NotInheritable Class DownloadForm
         Dim downloadFail = False
 
         ' Pause in milliseconds between attempts on the same bucket.
-        Dim i3 = 3000
+        Dim pauseMilliseconds = 3000
 
         Do Until bucketsLeft = True
             For Each item In _buckets
@@ -168,7 +168,7 @@ Partial Public NotInheritable Class DownloadForm
                             ' This pause runs after every failed or throwing attempt, including
                             ' the third. In download mode one bucket therefore costs at least 9
                             ' seconds of pauses on top of request time.
-                            Threading.Thread.Sleep(i3) 'sleep for 3 seconds
+                            Threading.Thread.Sleep(pauseMilliseconds) 'sleep for 3 seconds
 
                         Next t
                         If download_success = True Then
@@ -284,7 +284,7 @@ Partial Public NotInheritable Class DownloadForm
                                             AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                                         End Try
 
-                                        Threading.Thread.Sleep(i3) 'sleep for 3 seconds
+                                        Threading.Thread.Sleep(pauseMilliseconds) 'sleep for 3 seconds
 
                                     Next t
                                     If download_success = True Then
@@ -387,7 +387,7 @@ Partial Public NotInheritable Class DownloadForm
                             ' Otherwise they stay in the list, unchecked.
                             If _hasActiveEntries AndAlso _autoRetry Then
                                 Try
-                                    PageIndex.Remove(ProgressView.LastMessage.Trim())
+                                    OrderList.Remove(ProgressView.LastMessage.Trim())
                                 Catch ex As Exception
                                     _logger.writeLog(StringTable.GetString(1123834159) & ex.ToString)
                                 End Try
@@ -481,9 +481,9 @@ Partial Public NotInheritable Class DownloadForm
                 ' TotalBytes is shown in binary gigabytes, rounded to one decimal away from zero.
                 ' For example, 1,610,612,736 / 1,073,741,824 gives 1.5GB.
                 ProgressView.TotalText = Resources.GetEntry(121).Text & Math.Round(TotalBytes / 1073741824, 1, MidpointRounding.AwayFromZero) & "GB"
-                ' PreviousTotal is not updated here, so the speed text shows whatever was last
+                ' AverageSpeed is not updated here, so the speed text shows whatever was last
                 ' stored. For example, 2,345,678 gives 2.35MB.
-                ProgressView.SpeedText = Resources.GetEntry(120).Text & FormatNumber(PreviousTotal / 1000000, 2) & "MB"
+                ProgressView.SpeedText = Resources.GetEntry(120).Text & FormatNumber(AverageSpeed / 1000000, 2) & "MB"
             Catch ex As Exception
 
             End Try

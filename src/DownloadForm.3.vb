@@ -10,22 +10,21 @@ Partial Public NotInheritable Class DownloadForm
     Private Sub RunTransfers(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Try
             Dim fileSource As String = StringTable.GetString(1123837813)
-            Dim NewIsoFiles As New Dictionary(Of String, String)
             Try
                 Try
                     For Each isoMedia In SelectedItems
-                        Dim Newmd5 As String = String.Empty
+                        Dim sizeText As String = String.Empty
                         ' SizeByName is keyed by file name and holds the size as text. If any item
                         ' fails here, the whole loop stops at the outer Catch. Later items then
                         ' keep FileSize 0 and add nothing to TotalBytes, but the run still goes
                         ' on.
-                        Newmd5 = SizeByName(isoMedia.FileName).ToString
+                        sizeText = SizeByName(isoMedia.FileName).ToString
 
-                        isoMedia.FileSize = CType(Newmd5.Trim, Long)
+                        isoMedia.FileSize = CType(sizeText.Trim, Long)
                         Try
                             ' An overflowing sum is caught here, so TotalBytes keeps its previous
                             ' value and the loop continues.
-                            Me.TotalBytes += CType(Newmd5.Trim, Long)
+                            Me.TotalBytes += CType(sizeText.Trim, Long)
                         Catch ex As Exception
                             _logger.Log("File sizes overflowed" & ex.ToString)
                         End Try
@@ -44,14 +43,14 @@ Partial Public NotInheritable Class DownloadForm
                     ' are left in place without notice.
                     If Directory.GetFiles(_logger.StoragePath & StringTable.GetString(1123875492)).Count > 0 Then
                         Dim files As String() = Directory.GetFiles(_logger.StoragePath & StringTable.GetString(1123875492))
-                        Dim fileName As Integer = 0
-                        While fileName < files.Length
-                            Dim filePath As String = files(fileName)
+                        Dim index As Integer = 0
+                        While index < files.Length
+                            Dim filePath As String = files(index)
                             Try
                                 File.Delete(filePath)
                             Catch
                             End Try
-                            fileName = fileName + 1
+                            index = index + 1
                         End While
                     End If
                     Try
@@ -109,11 +108,11 @@ Partial Public NotInheritable Class DownloadForm
                                     End Try
                                 Else
                                     ProgressView.TaskMessage = " Error Occurred in Task Process Req. " & downloader.ErrorNumber.ToString.Trim
-                                    _logger.Log(StringTable.GetString(1123832149) & CurrentFile & ",  Response Status Code: " & downloader.ResponseStatusCode.ToString.Trim & ", " & downloader.ResponseStatusDescription.Trim & StringTable.GetString(1123833568) & downloader.ErrorNumber.ToString.Trim & StringTable.GetString(1123833542) & downloader.ErrorDescription.Trim & StringTable.GetString(1123833507) & Logger.CurrentTask.ToString.Trim)
+                                    _logger.Log(StringTable.GetString(1123832149) & CurrentFile & ",  Response Status Code: " & downloader.ResponseStatusCode.ToString.Trim & ", " & downloader.ResponseStatusDescription.Trim & StringTable.GetString(1123833568) & downloader.ErrorNumber.ToString.Trim & StringTable.GetString(1123833542) & downloader.ErrorDescription.Trim & StringTable.GetString(1123833507) & Logger.CurrentTask.Trim)
                                 End If
                             Else
                                 ProgressView.TaskMessage = "WIM File Successfully downloaded"
-                                SyncLock [SyncLock]
+                                SyncLock _entriesLock
                                     For Each img In CacheEntries
                                         ' Matching uses the file name up to its first dot,
                                         ' compared as a case-insensitive substring. For example,
@@ -121,9 +120,9 @@ Partial Public NotInheritable Class DownloadForm
                                         ' "win10_x64.wim". Only the first match is queued.
                                         If img.FileName.ToUpper.Contains(CurrentFile.Split("."c)(0).ToUpper().Trim) Then
                                             img.Processed = False
-                                            If PageIndex.Keys.Contains(CurrentFile) Then
+                                            If OrderList.Keys.Contains(CurrentFile) Then
                                                 Try
-                                                    PageIndex.Remove(CurrentFile)
+                                                    OrderList.Remove(CurrentFile)
                                                 Catch ex As Exception
                                                     _logger.Log("Issue Removing from order list:" & ex.ToString)
                                                 End Try
@@ -203,9 +202,9 @@ Partial Public NotInheritable Class DownloadForm
                                     ' name is removed, then the exact .wim. After that the new
                                     ' file is moved in.
                                     Dim isofiles As String() = Directory.GetFiles(_logger.StoragePath & "\WimDownload\")
-                                    Dim FileName As Integer = 0
-                                    While FileName < isofiles.Length
-                                        Dim isoFile As String = isofiles(FileName)
+                                    Dim index As Integer = 0
+                                    While index < isofiles.Length
+                                        Dim isoFile As String = isofiles(index)
                                         If isoFile.Contains(isoItem.FileName.Split("."c)(0)) Then
                                             Try
                                                 File.Delete(isoFile)
@@ -214,7 +213,7 @@ Partial Public NotInheritable Class DownloadForm
                                                 _logger.Log("Issue Deleted Foreground download" & ex.ToString)
                                             End Try
                                         End If
-                                        FileName = FileName + 1
+                                        index = index + 1
                                     End While
                                     Try
                                         If File.Exists(_logger.StoragePath & "\WimDownload\" & isoItem.FileName.Split("."c)(0).Trim & ".wim") Then
@@ -281,7 +280,7 @@ Partial Public NotInheritable Class DownloadForm
             End Try
         Catch ex As Exception
 
-            _logger.Log("Unable to get source file list, continuing with local file information." & ex.Message.ToString)
+            _logger.Log("Unable to get source file list, continuing with local file information." & ex.Message)
         End Try
 
     End Sub
@@ -308,7 +307,7 @@ Partial Public NotInheritable Class DownloadForm
                     End Try
                 End If
                 Try
-                    BytesPerFile(CurrentIndex - 1) = CType(downloader.BytesTransfered + ResumeOffset, Long)
+                    BytesPerFile(CurrentIndex - 1) = downloader.BytesTransfered + ResumeOffset
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830504) & ex.ToString)
                 End Try
@@ -335,15 +334,9 @@ Partial Public NotInheritable Class DownloadForm
                     ' place. For example, 4,294,967,296 bytes shows as 4.
                     ProgressView.TotalText = Resources.GetEntry(121).Text & Math.Round(TotalBytes / 1073741824, 1, MidpointRounding.AwayFromZero) & StringTable.GetString(1123871938)
                     ' CurrentKBpsSpeed / 1000 is shown with two decimals.
-                    ProgressView.SpeedText = Resources.GetEntry(120).Text & FormatNumber(CType(downloader.CurrentKBpsSpeed / 1000, Double), 2) & StringTable.GetString(1123835456)
+                    ProgressView.SpeedText = Resources.GetEntry(120).Text & FormatNumber(downloader.CurrentKBpsSpeed / 1000, 2) & StringTable.GetString(1123835456)
                 Catch ex As Exception
                     _logger.Log(StringTable.GetString(1123830444) & ex.ToString)
-                End Try
-                Try
-                    Dim currentBytesLong As Long = downloader.BytesTransfered + ResumeOffset
-                    Dim totalBytesLong As Long = (downloader.BytesTotal + ResumeOffset)
-                Catch ex As Exception
-                    _logger.Log("Issue converting bytes " & ex.ToString)
                 End Try
             End If
         Catch ex As Exception
@@ -366,17 +359,17 @@ Partial Public NotInheritable Class DownloadForm
                     ControlRedrawHelper.SuspendRedraw(PanelMain)
                     PanelMain.Cursor = Cursors.AppStarting
                     LastSpeed = 0
-                    LastElapsed = 0
-                    RetryCount = 0
+                    BytesLeft = 0
+                    TransferSeconds = 0
                     TotalBytes = 0
-                    ErrorCount = 0
-                    SkippedCount = 0
+                    HoursLeft = 0
+                    MinutesLeft = 0
                     ' This gives indices 0 to 13, so 14 per-file slots. A write outside this range
                     ' is caught and logged in UpdateProgress.
                     ReDim BytesPerFile(13)
                     _speedSamples = New List(Of Double)
-                    SpeedTotal = 0
-                    PreviousTotal = 0
+                    SpeedSample = 0
+                    AverageSpeed = 0
                     ProgressView.NameText = Resources.GetEntry(118).Text
                     ProgressView.CountText = StringTable.GetString(1123837076)
                     ProgressView.StatusText = Resources.GetEntry(123).Text & StringTable.GetString(1123837076)
@@ -388,7 +381,7 @@ Partial Public NotInheritable Class DownloadForm
                     ' Selection and side buttons stay disabled for the whole run, so the list
                     ' cannot change while the worker reads SelectedItems.
                     Me.ButtonUseEmerg.Enabled = False
-                    ButtonShowAllDrivers.Enabled = False
+                    ButtonStart.Enabled = False
                     SelectedItems = New List(Of DownloadItem2)
                     SelectedCount = 0
                     CurrentIndex = 0
@@ -400,14 +393,14 @@ Partial Public NotInheritable Class DownloadForm
                     Catch
 
                     End Try
-                    Me.ButtonShowAllDrivers.Enabled = False
+                    Me.ButtonStart.Enabled = False
                     Try
-                        Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource03
+                        Me.ButtonStart.Image = ResourceStrings.BitmapResource03
                     Catch
 
                     End Try
-                    Me.LabelIsoInfo.Enabled = True
-                    Me.LabelIsoInfo.Visible = True
+                    Me.LabelCancel.Enabled = True
+                    Me.LabelCancel.Visible = True
                     Me.buttonCancel.Enabled = False
                     Me.ListViewFiles.Enabled = False
                     ProgressView.IsCancelled = False
@@ -432,7 +425,7 @@ Partial Public NotInheritable Class DownloadForm
                     ' SelectedItems and SelectedCount must be filled before RunWorkerAsync,
                     ' because RunTransfers iterates them and divides by SelectedCount.
                     LoadSelectedItems()
-                    AddHandler ProgressView.WebClient.DownloadFileCompleted, AddressOf bbb
+                    AddHandler ProgressView.WebClient.DownloadFileCompleted, AddressOf OnDownloadFileCompleted
                     AddHandler ProgressView.WebClient.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
                     backgroundWorker1.RunWorkerAsync()
                     _logger.Log(StringTable.GetString(1123830416))

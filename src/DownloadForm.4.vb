@@ -16,7 +16,7 @@ Partial Public NotInheritable Class DownloadForm
             ' The download events are detached before anything else, so no further progress or
             ' completion callbacks from WebClient reach this form while it resets. A failure to detach
             ' is ignored and does not stop the rest of the handler.
-            RemoveHandler Me.ProgressView.WebClient.DownloadFileCompleted, AddressOf bbb
+            RemoveHandler Me.ProgressView.WebClient.DownloadFileCompleted, AddressOf OnDownloadFileCompleted
             RemoveHandler Me.ProgressView.WebClient.DownloadProgressChanged, AddressOf OnDownloadProgressChanged
         Catch
         End Try
@@ -46,30 +46,30 @@ Partial Public NotInheritable Class DownloadForm
 
             If hasMatch Then
 
-                ' Each failed run that still has attempts left only lowers _maxParallel and sets
-                ' _isStopping. The new attempt starts on the next OnTimerTick, not here. The
+                ' Each failed run that still has attempts left only lowers _retriesLeft and sets
+                ' _retryRequested. The new attempt starts on the next OnTimerTick, not here. The
                 ' buttons stay disabled and no result message is shown in the meantime.
-                If Me._maxParallel > 0 Then
+                If Me._retriesLeft > 0 Then
 
-                    Me._maxParallel -= 1
+                    Me._retriesLeft -= 1
 
                     Me.ProgressView.StatusText = StringTable.GetString(1123834538)
 
                     Me._logger.Log(StringTable.GetString(1123830733))
 
-                    Me._isStopping = True
+                    Me._retryRequested = True
 
                 Else
 
                     Me._logger.Log(StringTable.GetString(1123830662))
 
                     Try
-                        Me.ButtonShowAllDrivers.Enabled = True
+                        Me.ButtonStart.Enabled = True
                     Catch
                     End Try
 
                     Try
-                        Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource06
+                        Me.ButtonStart.Image = ResourceStrings.BitmapResource06
                     Catch
                     End Try
 
@@ -80,9 +80,9 @@ Partial Public NotInheritable Class DownloadForm
 
 
                     Try
-                        Me.LabelIsoInfo.Visible = False
-                        Me.LabelIsoInfo.Enabled = True
-                        Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource06
+                        Me.LabelCancel.Visible = False
+                        Me.LabelCancel.Enabled = True
+                        Me.LabelCancel.Image = ResourceStrings.BitmapResource06
                     Catch
                     End Try
 
@@ -109,7 +109,7 @@ Partial Public NotInheritable Class DownloadForm
                         ' This resets the attempt budget for the next run. From 2, a failing run
                         ' is retried at 2→1 and 1→0, and the third failure reaches this branch, so
                         ' there are three runs in all.
-                        Me._maxParallel = 2
+                        Me._retriesLeft = 2
                     Catch
                     End Try
 
@@ -126,15 +126,15 @@ Partial Public NotInheritable Class DownloadForm
 
 
                 Try
-                    Me.ButtonShowAllDrivers.Enabled = True
-                    Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource06
+                    Me.ButtonStart.Enabled = True
+                    Me.ButtonStart.Image = ResourceStrings.BitmapResource06
                 Catch
                 End Try
 
                 Try
-                    Me.LabelIsoInfo.Visible = False
-                    Me.LabelIsoInfo.Enabled = True
-                    Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource06
+                    Me.LabelCancel.Visible = False
+                    Me.LabelCancel.Enabled = True
+                    Me.LabelCancel.Image = ResourceStrings.BitmapResource06
                 Catch
                 End Try
 
@@ -170,7 +170,7 @@ Partial Public NotInheritable Class DownloadForm
                 End Try
 
                 Try
-                    Me._maxParallel = 2
+                    Me._retriesLeft = 2
                 Catch
                 End Try
 
@@ -198,7 +198,7 @@ Partial Public NotInheritable Class DownloadForm
             End Try
 
             Try
-                Me._maxParallel = 2
+                Me._retriesLeft = 2
             Catch
             End Try
 
@@ -210,17 +210,17 @@ Partial Public NotInheritable Class DownloadForm
 
             Me.LabelHint.Enabled = True
 
-            Me.ButtonShowAllDrivers.Enabled = True
+            Me.ButtonStart.Enabled = True
 
             Try
-                Me.ButtonShowAllDrivers.Image = ResourceStrings.BitmapResource06
+                Me.ButtonStart.Image = ResourceStrings.BitmapResource06
             Catch
             End Try
 
             Try
-                Me.LabelIsoInfo.Visible = False
-                Me.LabelIsoInfo.Enabled = True
-                Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource06
+                Me.LabelCancel.Visible = False
+                Me.LabelCancel.Enabled = True
+                Me.LabelCancel.Image = ResourceStrings.BitmapResource06
             Catch
             End Try
 
@@ -271,8 +271,8 @@ Partial Public NotInheritable Class DownloadForm
                 Try
                     ' The cancel control is disabled first, so it cannot be used again while the
                     ' abort is in progress.
-                    Me.LabelIsoInfo.Enabled = False
-                    Me.LabelIsoInfo.Image = ResourceStrings.BitmapResource03
+                    Me.LabelCancel.Enabled = False
+                    Me.LabelCancel.Image = ResourceStrings.BitmapResource03
                 Catch
                 End Try
 
@@ -322,33 +322,33 @@ Partial Public NotInheritable Class DownloadForm
             If Me.ProgressView.IsStarted = True Then
 
                 Try
-                    Me.RetryCount = Me.downloader.SecondsElapsed
+                    Me.TransferSeconds = Me.downloader.SecondsElapsed
                 Catch
                 End Try
 
 
                 Try
 
-                    ' These shift the previous sample into _lastBytes, so SpeedTotal is the bytes
+                    ' These shift the previous sample into _lastBytes, so SpeedSample is the bytes
                     ' gained since the last tick. For example, 1,500,000 then 2,000,000 gives
                     ' 500,000.
                     Me._lastBytes = Me._lastBytesSample
                     Me._lastBytesSample = Me._bytesDownloaded
-                    Me.SpeedTotal = Me._lastBytesSample - Me._lastBytes
+                    Me.SpeedSample = Me._lastBytesSample - Me._lastBytes
 
-                    If Regex.IsMatch(Me.SpeedTotal.ToString, StringTable.GetString(1123830544)) = True Then
+                    If Regex.IsMatch(Me.SpeedSample.ToString, StringTable.GetString(1123830544)) = True Then
                         ' This keeps a sliding window of at most 10 samples by dropping the
                         ' oldest. A value whose text fails the pattern is discarded and does not
                         ' push an older sample out.
                         If Me._speedSamples.Count < 10 Then
                             Try
-                                Me._speedSamples.Add(Me.SpeedTotal)
+                                Me._speedSamples.Add(Me.SpeedSample)
                             Catch
                             End Try
                         Else
                             Try
                                 Me._speedSamples.RemoveAt(0)
-                                Me._speedSamples.Add(Me.SpeedTotal)
+                                Me._speedSamples.Add(Me.SpeedSample)
                             Catch
                             End Try
                         End If
@@ -356,8 +356,8 @@ Partial Public NotInheritable Class DownloadForm
 
                     Try
                         ' Average throws on an empty list. While no sample has been accepted, the
-                        ' catch leaves PreviousTotal at its last value.
-                        Me.PreviousTotal = Me._speedSamples.Average
+                        ' catch leaves AverageSpeed at its last value.
+                        Me.AverageSpeed = Me._speedSamples.Average
                     Catch
                     End Try
 
@@ -369,42 +369,42 @@ Partial Public NotInheritable Class DownloadForm
                     Me.LastSpeed = Me.downloader.CurrentKBpsSpeed * 1000
 
                     'Bytes remaining
-                    Me.LastElapsed = Me.TotalBytes - Me.BytesPerFile.Sum
+                    Me.BytesLeft = Me.TotalBytes - Me.BytesPerFile.Sum
 
                     'Seconds remaining
-                    Me._elapsedSeconds = Me.LastElapsed / Me.LastSpeed
+                    Me._secondsLeft = Me.BytesLeft / Me.LastSpeed
 
                     ' When LastSpeed is 0 the quotient is not a finite number. The CInt
                     ' conversions below then throw OverflowException, and the outer Catch leaves
                     ' the remaining-time text as it was for this tick.
-                    If Me._elapsedSeconds > 60 Then
+                    If Me._secondsLeft > 60 Then
 
-                        If Me._elapsedSeconds > 3600 Then
-                            Me.ErrorCount = CInt(Fix(Me._elapsedSeconds / 3600))
+                        If Me._secondsLeft > 3600 Then
+                            Me.HoursLeft = CInt(Fix(Me._secondsLeft / 3600))
                         Else
-                            Me.ErrorCount = 0
+                            Me.HoursLeft = 0
                         End If
 
                         ' The hours are whole hours, and CInt rounds the minutes left to the nearest
                         ' integer. For example, 4000 s gives 4000 / 3600 = 1.11 → 1 hour, then
                         ' (4000 − 3600) / 60 = 6.67 → 7 minutes, and 5400 s gives 1 hour 30 minutes.
-                        Me.SkippedCount = CInt(((Me._elapsedSeconds - (Me.ErrorCount * 3600)) / 60))
+                        Me.MinutesLeft = CInt(((Me._secondsLeft - (Me.HoursLeft * 3600)) / 60))
 
                     Else
-                        Me.ErrorCount = 0
-                        Me.SkippedCount = 0
+                        Me.HoursLeft = 0
+                        Me.MinutesLeft = 0
                     End If
 
                     ' Under a minute, only whole seconds are shown. Otherwise the hours and
                     ' minutes are shown.
-                    If Me.ErrorCount = 0 AndAlso Me.SkippedCount = 0 Then
-                        If Regex.IsMatch(CInt(Me._elapsedSeconds).ToString, StringTable.GetString(1123830544)) = True Then
-                            Me.ProgressView.RemainingText = Me.Resources.GetEntry(122).Text & CInt(Me._elapsedSeconds) & StringTable.GetString(1123829984)
+                    If Me.HoursLeft = 0 AndAlso Me.MinutesLeft = 0 Then
+                        If Regex.IsMatch(CInt(Me._secondsLeft).ToString, StringTable.GetString(1123830544)) = True Then
+                            Me.ProgressView.RemainingText = Me.Resources.GetEntry(122).Text & CInt(Me._secondsLeft) & StringTable.GetString(1123829984)
                         End If
                     Else
 
-                        If Regex.IsMatch(Me.SkippedCount.ToString, StringTable.GetString(1123830544)) = True AndAlso Regex.IsMatch(Me.ErrorCount.ToString, StringTable.GetString(1123830544)) = True Then
-                            Me.ProgressView.RemainingText = Me.Resources.GetEntry(122).Text & Me.ErrorCount & StringTable.GetString(1123830011) & Me.SkippedCount & StringTable.GetString(1123829966)
+                        If Regex.IsMatch(Me.MinutesLeft.ToString, StringTable.GetString(1123830544)) = True AndAlso Regex.IsMatch(Me.HoursLeft.ToString, StringTable.GetString(1123830544)) = True Then
+                            Me.ProgressView.RemainingText = Me.Resources.GetEntry(122).Text & Me.HoursLeft & StringTable.GetString(1123830011) & Me.MinutesLeft & StringTable.GetString(1123829966)
                         End If
 
                     End If
@@ -448,12 +448,12 @@ Partial Public NotInheritable Class DownloadForm
             End If
 
             'Has another attempt been requested?
-            If Me._isStopping Then
+            If Me._retryRequested Then
 
                 'Clear the request before starting again
-                Me._isStopping = False
+                Me._retryRequested = False
 
-                ' _isStopping is already cleared at this point. A StartTransfer that throws is
+                ' _retryRequested is already cleared at this point. A StartTransfer that throws is
                 ' therefore swallowed and not tried again on the following ticks.
                 Try
                     Me.StartTransfer()
@@ -461,8 +461,8 @@ Partial Public NotInheritable Class DownloadForm
                 End Try
             End If
 
-            If Me.blv Then
-                Me.bbb(False)
+            If Me._downloadStalled Then
+                Me.EndDownload(False)
                 RaiseEvent _stalledHandler()
             End If
 
@@ -505,7 +505,7 @@ Partial Public NotInheritable Class DownloadForm
         Try
             result = GetDiskFreeSpaceEx(path, freeBytesAvailable, totalNumberOfBytes, totalNumberOfFreeBytes)
         Catch ex As Exception
-            Me._logger.Log(StringTable.GetString(1123829883) + path.ToString() + StringTable.GetString(1123876584) + ex.ToString())
+            Me._logger.Log(StringTable.GetString(1123829883) + path + StringTable.GetString(1123876584) + ex.ToString())
         End Try
 
 
@@ -574,10 +574,10 @@ Partial Public NotInheritable Class DownloadForm
 
                     Dim allInactive = True
 
-                    ' CacheEntries is read only under [SyncLock]. Any code that changes the list
+                    ' CacheEntries is read only under _entriesLock. Any code that changes the list
                     ' must take the same lock, or For Each throws when the list changes during the
                     ' loop.
-                    SyncLock Me.[SyncLock]
+                    SyncLock Me._entriesLock
 
                         For Each entry As BucketEntry2 In Me.CacheEntries
 
@@ -675,7 +675,7 @@ Partial Public NotInheritable Class DownloadForm
                 ' active entry decides the texts, and the loop stops there.
                 Me._hasActiveEntries = False
 
-                SyncLock Me.[SyncLock]
+                SyncLock Me._entriesLock
 
                     For Each entry As BucketEntry2 In Me.CacheEntries
                         Try
@@ -721,19 +721,19 @@ Partial Public NotInheritable Class DownloadForm
     End Sub
 
     ''' <summary>
-    ''' Set while a download of ProgressView.WebClient has stalled; OnTimerTick then ends it with bbb(False).
+    ''' Set while a download of ProgressView.WebClient has stalled; OnTimerTick then ends it with EndDownload(False).
     ''' </summary>
-    Private blv As Boolean = False
+    Private _downloadStalled As Boolean = False
 
-    Private Sub bbb(sender As Object, e As AsyncCompletedEventArgs)
-        Me.bbb(e.Error Is Nothing AndAlso Not e.Cancelled)
+    Private Sub OnDownloadFileCompleted(sender As Object, e As AsyncCompletedEventArgs)
+        Me.EndDownload(e.Error Is Nothing AndAlso Not e.Cancelled)
     End Sub
 
     ''' <summary>
     ''' Ends a download of ProgressView.WebClient with its result and clears the stall.
     ''' </summary>
-    Private Sub bbb(ByVal completed As Boolean)
-        Me.blv = False
+    Private Sub EndDownload(ByVal completed As Boolean)
+        Me._downloadStalled = False
         Me.LastResult = completed
     End Sub
 

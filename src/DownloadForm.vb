@@ -23,13 +23,13 @@ Partial Public NotInheritable Class DownloadForm
     Friend WithEvents LabelCurrent As System.Windows.Forms.Label
     Friend WithEvents LabelTotal As System.Windows.Forms.Label
     Friend WithEvents _errorLabel As System.Windows.Forms.Label
-    Friend WithEvents LabelIsoInfo As System.Windows.Forms.Label
+    Friend WithEvents LabelCancel As System.Windows.Forms.Label
     Friend WithEvents LabelTitle As System.Windows.Forms.Label
     Friend WithEvents _pulseTimer As System.Windows.Forms.Timer
     Friend WithEvents _downloadItem As DownloadItem2
     Friend WithEvents _settingsStore As SettingsStore
     Friend WithEvents ButtonUseEmerg As ProgressSink
-    Friend WithEvents ButtonShowAllDrivers As ProgressSink
+    Friend WithEvents ButtonStart As ProgressSink
     Friend WithEvents buttonCancel As ProgressSink
     Friend WithEvents PanelMain As System.Windows.Forms.Panel
     Friend WithEvents ListViewFiles As System.Windows.Forms.ListView
@@ -59,19 +59,19 @@ Partial Public NotInheritable Class DownloadForm
     Private ElapsedSeconds As Double = 0.0
     Private _bytesDownloaded As Long = 0
     Private _completedFiles As Integer = 0
-    Private RetryCount As Integer = 0
+    Private TransferSeconds As Integer = 0
     Private LastSpeed As Double = 0.0
-    Private LastElapsed As Double = 0.0
+    Private BytesLeft As Double = 0.0
     ''' <summary>
-    ''' This field is distinct from ElapsedSeconds; updating one leaves the other unchanged.
+    ''' Seconds left in the run, worked out each tick from the bytes left and the speed.
     ''' </summary>
-    Private _elapsedSeconds As Double = 0.0
+    Private _secondsLeft As Double = 0.0
     Private _bucketName As String = String.Empty
     Private _regionName As String = String.Empty
     Private _accessKey As String = String.Empty
     Private _pageIndex As Integer = 0
-    Private ErrorCount As Integer = 0
-    Private SkippedCount As Integer = 0
+    Private HoursLeft As Integer = 0
+    Private MinutesLeft As Integer = 0
     Private _isPaused As Boolean = False
     Private SelectedItems As List(Of DownloadItem2) = New List(Of DownloadItem2)
     Private SelectedCount As Integer = 0
@@ -83,8 +83,8 @@ Partial Public NotInheritable Class DownloadForm
     Private _downloadFolder As String = System.Windows.Forms.Application.StartupPath & StringTable.GetString(1123871536)
     Private _lastBytes As Long = 0
     Private _lastBytesSample As Long = 0
-    Private SpeedTotal As Double = 0.0
-    Private PreviousTotal As Double = 0.0
+    Private SpeedSample As Double = 0.0
+    Private AverageSpeed As Double = 0.0
     Private _startTime As DateTime
     Private _logger As Logger
     Private IsRunning As Boolean = False
@@ -115,15 +115,15 @@ Partial Public NotInheritable Class DownloadForm
     Private ProgressPending As Boolean = False
     Private ProgressView As DownloadState
     Private _syncLock As Object = New Object()
-    Private _maxParallel As Integer = 2
-    Private _isStopping As Boolean = False
+    Private _retriesLeft As Integer = 2
+    Private _retryRequested As Boolean = False
     Private CacheEntries As List(Of BucketEntry2)
     Private _hasActiveEntries As Boolean = False
     Private _headerMap As Dictionary(Of String, String) = New Dictionary(Of String, String)
     ''' <summary>
-    ''' This is a separate dictionary, unrelated to the Integer _pageIndex despite the similar name.
+    ''' The order list, by file name: a file is taken off it when its image has arrived.
     ''' </summary>
-    Private PageIndex As Dictionary(Of String, String) = New Dictionary(Of String, String)
+    Private OrderList As Dictionary(Of String, String) = New Dictionary(Of String, String)
     Private _autoRetry As Boolean = True
     Private _retryLimit As Integer = 1
     Private _isMinimized As Boolean = False
@@ -135,7 +135,7 @@ Partial Public NotInheritable Class DownloadForm
     ''' <summary>
     ''' This lock is set once in the constructor and is Nothing until then.
     ''' </summary>
-    Private [SyncLock] As Object
+    Private _entriesLock As Object
     Private _isEmbedded As Boolean
     Private _keepOpen As Boolean = False
     Private _confirmOverwrite As Boolean = True
@@ -189,10 +189,9 @@ Partial Public NotInheritable Class DownloadForm
         CacheEntries = entries
         _buckets = buckets
         _currentBucket = bucket
-        ' SyncLock is a keyword, so the field needs brackets. This lock comes from the caller and
-        ' is separate from _syncLock, so it only serializes work with code that holds the same
-        ' object.
-        Me.[SyncLock] = lockObject
+        ' This lock comes from the caller and is separate from _syncLock, so it only serializes work
+        ' with code that holds the same object.
+        Me._entriesLock = lockObject
         _isEmbedded = embedded
         ProgressView = New DownloadState()
         ' Worker threads reach the window's refresh methods through these callbacks and events.
@@ -211,7 +210,7 @@ Partial Public NotInheritable Class DownloadForm
     ''' Fills the image list with one row per cache entry, shows the texts and starts the timer.
     ''' </summary>
     Private Sub FillImageList(sender As Object, e As EventArgs)
-        SyncLock Me.[SyncLock]
+        SyncLock Me._entriesLock
             For Each entry As BucketEntry2 In CacheEntries
                 ListViewFiles.Items.Add(entry.FileName)
             Next
@@ -276,20 +275,20 @@ Partial Public NotInheritable Class DownloadForm
         _errorLabel = New System.Windows.Forms.Label() With {.Location = New Point(400, 425), .AutoSize = True}
         ButtonUseEmerg = New ProgressSink() With {.Location = New Point(12, 515), .Size = New Size(120, 30)}
         buttonCancel = New ProgressSink() With {.Location = New Point(140, 515), .Size = New Size(120, 30)}
-        LabelIsoInfo = New System.Windows.Forms.Label() With {.Location = New Point(520, 515), .Size = New Size(120, 30), .Text = "Cancel", .TextAlign = ContentAlignment.MiddleCenter, .BorderStyle = BorderStyle.FixedSingle, .Cursor = Cursors.Hand, .Visible = False}
-        ButtonShowAllDrivers = New ProgressSink() With {.Location = New Point(648, 515), .Size = New Size(120, 30), .Text = "Start"}
+        LabelCancel = New System.Windows.Forms.Label() With {.Location = New Point(520, 515), .Size = New Size(120, 30), .Text = "Cancel", .TextAlign = ContentAlignment.MiddleCenter, .BorderStyle = BorderStyle.FixedSingle, .Cursor = Cursors.Hand, .Visible = False}
+        ButtonStart = New ProgressSink() With {.Location = New Point(648, 515), .Size = New Size(120, 30), .Text = "Start"}
         _toolTip.SetToolTip(_spinnerBox, "Minimize")
         _toolTip.SetToolTip(_iconBox, "Exit")
         PanelMain.Controls.AddRange(New Control() {LabelTitle, LabelSubtitle, PictureBoxInfo, _spinnerBox, _iconBox, ListViewFiles, ListBoxLog,
             LabelFileName, LabelCount, LabelStatus, LabelDetail, LabelCurrent, LabelTotal, LabelSpeed, LabelRemaining, ProgressBarFile, ProgressBarTotal,
-            LabelNote, LabelInfo, LabelMode, LabelHint, _errorLabel, ButtonUseEmerg, buttonCancel, LabelIsoInfo, ButtonShowAllDrivers})
+            LabelNote, LabelInfo, LabelMode, LabelHint, _errorLabel, ButtonUseEmerg, buttonCancel, LabelCancel, ButtonStart})
         Controls.Add(PanelMain)
         FormBorderStyle = FormBorderStyle.None
         ClientSize = New Size(780, 560)
         StartPosition = FormStartPosition.CenterScreen
         AddHandler Load, AddressOf FillImageList
-        AddHandler ButtonShowAllDrivers.Click, AddressOf OnStartClicked
-        AddHandler LabelIsoInfo.Click, AddressOf ConfirmAndCancel
+        AddHandler ButtonStart.Click, AddressOf OnStartClicked
+        AddHandler LabelCancel.Click, AddressOf ConfirmAndCancel
         AddHandler _iconBox.Click, AddressOf OnExitClick
         AddHandler _spinnerBox.Click, AddressOf OnMinimize
         AddHandler PanelMain.MouseDown, AddressOf OnMouseDown

@@ -18,18 +18,18 @@ Public Class JobTests
     <Fact>
     Public Sub Start_NeedsACheckedImageAStorageFolderAndAnIdleWorker()
         Using h As New Harness()
-            h.Form.ButtonShowAllDrivers.PerformClick()
+            h.Form.ButtonStart.PerformClick()
             Assert.Equal({h.Caption(106)}, h.Captions)
 
             h.Check(0)
             h.Logger.StoragePath = Path.Combine(h.Folder, "missing")
-            h.Form.ButtonShowAllDrivers.PerformClick()
+            h.Form.ButtonStart.PerformClick()
             Assert.Equal({h.Caption(106), h.Caption(105)}, h.Captions)
 
             h.Logger.StoragePath = h.Folder
             ' The worker waits on the log's lock, so the second start finds it busy.
             SyncLock h.Logger.LogLock
-                h.Form.ButtonShowAllDrivers.PerformClick()
+                h.Form.ButtonStart.PerformClick()
                 h.CallPrivate("StartTransfer")
             End SyncLock
             h.PumpUntil(Function() h.Captions.Count = 3)
@@ -42,9 +42,9 @@ Public Class JobTests
     Public Sub Download_RunsEachCheckedImageToOneLogLineThenFinishes()
         Using h As New Harness()
             h.Check(0, 2)
-            h.Form.ButtonShowAllDrivers.PerformClick()
-            Assert.False(h.Form.ButtonShowAllDrivers.Enabled)
-            Assert.True(h.Form.LabelIsoInfo.Visible)
+            h.Form.ButtonStart.PerformClick()
+            Assert.False(h.Form.ButtonStart.Enabled)
+            Assert.True(h.Form.LabelCancel.Visible)
 
             h.PumpUntil(Function() h.Captions.Count = 1)
             Assert.Equal(h.Caption(107), h.Captions(0))
@@ -55,10 +55,10 @@ Public Class JobTests
             Assert.Equal(2, lines.Count)
             Assert.StartsWith(h.Localizer.GetEntry(126).Text & h.Settings.CacheEntries(0).FileName, lines(0))
             Assert.StartsWith(h.Localizer.GetEntry(126).Text & h.Settings.CacheEntries(2).FileName, lines(1))
-            Assert.True(h.Form.ButtonShowAllDrivers.Enabled)
+            Assert.True(h.Form.ButtonStart.Enabled)
             Assert.True(h.Form.ButtonUseEmerg.Enabled)
             Assert.True(h.Form.ListViewFiles.Enabled)
-            Assert.False(h.Form.LabelIsoInfo.Visible)
+            Assert.False(h.Form.LabelCancel.Visible)
         End Using
     End Sub
 
@@ -67,13 +67,13 @@ Public Class JobTests
         Using h As New Harness()
             h.Check(0)
             SyncLock h.Logger.LogLock
-                h.Form.ButtonShowAllDrivers.PerformClick()
-                Harness.Raise(h.Form.LabelIsoInfo, "OnClick", EventArgs.Empty)
+                h.Form.ButtonStart.PerformClick()
+                Harness.Raise(h.Form.LabelCancel, "OnClick", EventArgs.Empty)
             End SyncLock
             h.PumpUntil(Function() h.Captions.Count = 2)
             Assert.Equal({h.Caption(109), h.Caption(108)}, h.Captions)
 
-            h.Form.ButtonShowAllDrivers.PerformClick()
+            h.Form.ButtonStart.PerformClick()
             h.PumpUntil(Function() h.Captions.Count = 3)
             Assert.Equal(h.Caption(107), h.Captions(2))
         End Using
@@ -83,11 +83,11 @@ Public Class JobTests
     Public Sub Retry_ARunWhoseLogShowsTheErrorMarker_RunsTwiceMore()
         Using h As New Harness(Sub(s) s.CacheEntries(0).FileName = StringTable.GetString(1123830783) & ".wim")
             h.Check(0)
-            h.Form.ButtonShowAllDrivers.PerformClick()
+            h.Form.ButtonStart.PerformClick()
             h.PumpUntil(Function() h.Captions.Count = 1)
             Assert.Equal({h.Caption(107)}, h.Captions)
             Assert.Equal(3, h.LogLines(StringTable.GetString(1123830416)))
-            Assert.Equal(2, h.Field("_maxParallel"))
+            Assert.Equal(2, h.Field("_retriesLeft"))
         End Using
     End Sub
 
@@ -103,8 +103,8 @@ Public Class JobTests
 
             h.PumpUntil(Function() h.State.DetailText <> String.Empty, 3)
             ' 5,400,000,000 bytes at 1,000,000 bytes a second: 1 hour 30 minutes left.
-            Assert.Equal(1, h.Field("ErrorCount"))
-            Assert.Equal(30, h.Field("SkippedCount"))
+            Assert.Equal(1, h.Field("HoursLeft"))
+            Assert.Equal(30, h.Field("MinutesLeft"))
             Assert.Equal(h.Localizer.GetEntry(124).Text & StringTable.GetString(1123829931), h.State.DetailText)
             h.PumpUntil(Function() h.Form.LabelDetail.Text = h.State.DetailText, 3)
         End Using
@@ -136,7 +136,7 @@ Public Class JobTests
     Public Sub RunEnd_StatusTextsAndLogWindowFollowTheActiveEntries()
         Using h As New Harness()
             h.Check(1)
-            h.Form.ButtonShowAllDrivers.PerformClick()
+            h.Form.ButtonStart.PerformClick()
             h.PumpUntil(Function() h.Captions.Count = 1)
             Assert.Equal(h.Localizer.GetEntry(129).Text, h.Form.LabelMode.Text)
             Assert.True(h.Form.LabelHint.Visible)
@@ -144,7 +144,7 @@ Public Class JobTests
 
             ' The rest of the program ends the active entry while the next run goes.
             h.Settings.CacheEntries(0).Active = False
-            h.Form.ButtonShowAllDrivers.PerformClick()
+            h.Form.ButtonStart.PerformClick()
             h.PumpUntil(Function() h.Captions.Count = 2)
             Assert.Equal(h.Localizer.GetEntry(110).Text, h.Form.LabelMode.Text)
             Assert.False(h.Form.LabelHint.Visible)

@@ -57,8 +57,8 @@ Public Class RuleTests
             h.CallPrivate("OnTimerTick", Nothing, EventArgs.Empty)
             h.SetField("TotalBytes", seconds * 1000000L)
             h.CallPrivate("OnTimerTick", Nothing, EventArgs.Empty)
-            Assert.Equal(hours, h.Field("ErrorCount"))
-            Assert.Equal(minutes, h.Field("SkippedCount"))
+            Assert.Equal(hours, h.Field("HoursLeft"))
+            Assert.Equal(minutes, h.Field("MinutesLeft"))
         End Using
     End Sub
 
