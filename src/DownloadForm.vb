@@ -28,9 +28,9 @@ Partial Public NotInheritable Class DownloadForm
     Friend WithEvents _pulseTimer As System.Windows.Forms.Timer
     Friend WithEvents _downloadItem As DownloadItem2
     Friend WithEvents _settingsStore As SettingsStore
-    Friend WithEvents ButtonUseEmerg As ProgressSink
-    Friend WithEvents ButtonStart As ProgressSink
-    Friend WithEvents buttonCancel As ProgressSink
+    Friend WithEvents ButtonUseEmerg As System.Windows.Forms.Button
+    Friend WithEvents ButtonStart As System.Windows.Forms.Button
+    Friend WithEvents buttonCancel As System.Windows.Forms.Button
     Friend WithEvents PanelMain As System.Windows.Forms.Panel
     Friend WithEvents ListViewFiles As System.Windows.Forms.ListView
     Friend WithEvents _nameColumn As System.Windows.Forms.ColumnHeader
@@ -273,10 +273,10 @@ Partial Public NotInheritable Class DownloadForm
         LabelMode = New System.Windows.Forms.Label() With {.Location = New Point(12, 465), .AutoSize = True}
         LabelHint = New System.Windows.Forms.Label() With {.Location = New Point(12, 485), .AutoSize = True}
         _errorLabel = New System.Windows.Forms.Label() With {.Location = New Point(400, 425), .AutoSize = True}
-        ButtonUseEmerg = New ProgressSink() With {.Location = New Point(12, 515), .Size = New Size(120, 30)}
-        buttonCancel = New ProgressSink() With {.Location = New Point(140, 515), .Size = New Size(120, 30)}
+        ButtonUseEmerg = New System.Windows.Forms.Button() With {.Location = New Point(12, 515), .Size = New Size(120, 30)}
+        buttonCancel = New System.Windows.Forms.Button() With {.Location = New Point(140, 515), .Size = New Size(120, 30)}
         LabelCancel = New System.Windows.Forms.Label() With {.Location = New Point(520, 515), .Size = New Size(120, 30), .Text = "Cancel", .TextAlign = ContentAlignment.MiddleCenter, .BorderStyle = BorderStyle.FixedSingle, .Cursor = Cursors.Hand, .Visible = False}
-        ButtonStart = New ProgressSink() With {.Location = New Point(648, 515), .Size = New Size(120, 30), .Text = "Start"}
+        ButtonStart = New System.Windows.Forms.Button() With {.Location = New Point(648, 515), .Size = New Size(120, 30), .Text = "Start"}
         _toolTip.SetToolTip(_spinnerBox, "Minimize")
         _toolTip.SetToolTip(_iconBox, "Exit")
         PanelMain.Controls.AddRange(New Control() {LabelTitle, LabelSubtitle, PictureBoxInfo, _spinnerBox, _iconBox, ListViewFiles, ListBoxLog,
