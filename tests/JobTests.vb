@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' One test a job of the window, each through DownloadForm as the start joins it.
+''' What the window does, each through DownloadForm as AppHost.Main builds it.
 ''' </summary>
 Public Class JobTests
 

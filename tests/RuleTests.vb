@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' The rules and branches that the jobs of the window rest on.
+''' The rules and branches that the window's work rests on.
 ''' </summary>
 Public Class RuleTests
 
