@@ -97,22 +97,22 @@ Partial Public NotInheritable Class DownloadForm
                                                         headerRange = "bytes=" & existingFile.Length & "-" & (restS3.ResponseHeaders("Content-Length") - 1)
 
                                                         replace_file = True
-                                                        AppHost.Current.getLogger.writeLog("Required Bytes: " & existingFile.Length & "-" & (restS3.ResponseHeaders("Content-Length") - 1))
+                                                        AppHost.Current.getLogger.Log("Required Bytes: " & existingFile.Length & "-" & (restS3.ResponseHeaders("Content-Length") - 1))
                                                     Else
                                                         'do we want to replace the existing file with the one in the cloud
                                                         replace_file = False 'go onto next item
                                                     End If
                                                 Else
                                                     'Error with listing bucket
-                                                    AppHost.Current.getLogger.writeLog("Error reading bucket   ERROR: " & restS3.ErrorDescription)
+                                                    AppHost.Current.getLogger.Log("Error reading bucket   ERROR: " & restS3.ErrorDescription)
                                                     replace_file = False
                                                 End If
                                             Catch ex As Exception
-                                                AppHost.Current.getLogger.writeLog("Error obtaining header information       ERROR: " & ex.ToString.Trim)
+                                                AppHost.Current.getLogger.Log("Error obtaining header information       ERROR: " & ex.ToString.Trim)
                                                 replace_file = False
                                             End Try
                                         Catch ex As Exception
-                                            AppHost.Current.getLogger.writeLog("Error checking for files         ERROR: " & ex.ToString.Trim)
+                                            AppHost.Current.getLogger.Log("Error checking for files         ERROR: " & ex.ToString.Trim)
                                             replace_file = False
                                         End Try
                                     Else
@@ -145,7 +145,7 @@ Partial Public NotInheritable Class DownloadForm
                                 If ProgressView.IsCancelled = False AndAlso reDownload = False Then
                                     ' This is logged only for a real download that was not
                                     ' cancelled.
-                                    AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & item.Comment & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
+                                    AppHost.Current.getLogger.Log("Count: " & t.ToString & " " & item.Comment & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
                                     Select Case downloader.ResponseStatusCode
                                         Case System.Net.HttpStatusCode.InternalServerError
                                     End Select
@@ -162,7 +162,7 @@ Partial Public NotInheritable Class DownloadForm
                                     End If
                                 End If
                             Catch ex As Exception
-                                AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & item.Comment & " " & s3Abs & vbCrLf & ex.ToString)
+                                AppHost.Current.getLogger.Log("Count: " & t.ToString & " " & item.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                             End Try
 
                             ' This pause runs after every failed or throwing attempt, including
@@ -178,7 +178,7 @@ Partial Public NotInheritable Class DownloadForm
                         ' From here on, every other item of the outer loop takes the Else branch.
                         downloadFail = True
                     Catch ex As Exception
-                        AppHost.Current.getLogger.writeLog(StringTable.GetString(1123834693) & item.Comment & " " & s3Abs & vbCrLf & ex.ToString)
+                        AppHost.Current.getLogger.Log(StringTable.GetString(1123834693) & item.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                     End Try
                 Else
                     If downloadFail = True Then
@@ -224,22 +224,22 @@ Partial Public NotInheritable Class DownloadForm
                                                                     headerRange = "bytes=" & existingFile.Length & "-" & (restS3.ResponseHeaders("Content-Length") - 1)
 
                                                                     replace_file = True
-                                                                    AppHost.Current.getLogger.writeLog("Required Bytes: " & existingFile.Length & "-" & (restS3.ResponseHeaders("Content-Length") - 1))
+                                                                    AppHost.Current.getLogger.Log("Required Bytes: " & existingFile.Length & "-" & (restS3.ResponseHeaders("Content-Length") - 1))
                                                                 Else
                                                                     'do we want to replace the existing file with the one in the cloud
                                                                     replace_file = False 'go onto next item
                                                                 End If
                                                             Else
                                                                 'Error with listing bucket
-                                                                AppHost.Current.getLogger.writeLog("Error reading bucket   ERROR: " & restS3.ErrorDescription)
+                                                                AppHost.Current.getLogger.Log("Error reading bucket   ERROR: " & restS3.ErrorDescription)
                                                                 replace_file = False
                                                             End If
                                                         Catch ex As Exception
-                                                            AppHost.Current.getLogger.writeLog("Error obtaining header information       ERROR: " & ex.ToString.Trim)
+                                                            AppHost.Current.getLogger.Log("Error obtaining header information       ERROR: " & ex.ToString.Trim)
                                                             replace_file = False
                                                         End Try
                                                     Catch ex As Exception
-                                                        AppHost.Current.getLogger.writeLog("Error checking for files         ERROR: " & ex.ToString.Trim)
+                                                        AppHost.Current.getLogger.Log("Error checking for files         ERROR: " & ex.ToString.Trim)
                                                         replace_file = False
                                                     End Try
                                                 Else
@@ -262,11 +262,11 @@ Partial Public NotInheritable Class DownloadForm
                                             If download_success = True Then
                                                 ' Later calls start from the bucket that worked.
                                                 _currentBucket = entry
-                                                AppHost.Current.getLogger.writeLog("Switching file sources to: " & entry.Comment)
+                                                AppHost.Current.getLogger.Log("Switching file sources to: " & entry.Comment)
                                                 Exit Do
                                             End If
                                             If ProgressView.IsCancelled = False AndAlso reDownload = False Then
-                                                AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
+                                                AppHost.Current.getLogger.Log("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & downloader.LogData.Trim & " - Error: " & downloader.ErrorDescription.Trim & " - Response Status Code Error Value: " & downloader.ResponseStatusCode.ToString & " - Response description: " & downloader.ResponseStatusDescription.Trim)
                                                 Select Case downloader.ResponseStatusCode
                                                     Case System.Net.HttpStatusCode.InternalServerError
                                                 End Select
@@ -281,7 +281,7 @@ Partial Public NotInheritable Class DownloadForm
                                                 End If
                                             End If
                                         Catch ex As Exception
-                                            AppHost.Current.getLogger.writeLog("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
+                                            AppHost.Current.getLogger.Log("Count: " & t.ToString & " " & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                                         End Try
 
                                         Threading.Thread.Sleep(pauseMilliseconds) 'sleep for 3 seconds
@@ -292,7 +292,7 @@ Partial Public NotInheritable Class DownloadForm
                                     End If
                                     downloadFail = True
                                 Catch ex As Exception
-                                    AppHost.Current.getLogger.writeLog(StringTable.GetString(1123834266) & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
+                                    AppHost.Current.getLogger.Log(StringTable.GetString(1123834266) & entry.Comment & " " & s3Abs & vbCrLf & ex.ToString)
                                 End Try
                             End If
                         Next
@@ -341,7 +341,7 @@ Partial Public NotInheritable Class DownloadForm
                 End If
             End If
         Catch ex As Exception
-            _logger.writeLog("EventQueue - TimerEventDeviceInfo - " & ex.ToString)
+            _logger.Log("EventQueue - TimerEventDeviceInfo - " & ex.ToString)
         End Try
     End Sub
 
@@ -389,18 +389,18 @@ Partial Public NotInheritable Class DownloadForm
                                 Try
                                     OrderList.Remove(ProgressView.LastMessage.Trim())
                                 Catch ex As Exception
-                                    _logger.writeLog(StringTable.GetString(1123834159) & ex.ToString)
+                                    _logger.Log(StringTable.GetString(1123834159) & ex.ToString)
                                 End Try
                                 Try
                                     ' FindItemWithText matches the first item whose whole text is
                                     ' the message, so at most one row is removed.
                                     ListViewFiles.Items.Remove(ListViewFiles.FindItemWithText(ProgressView.LastMessage.Trim(), False, 0, False))
                                 Catch ex As Exception
-                                    _logger.writeLog(StringTable.GetString(1123834120) & ex.ToString)
+                                    _logger.Log(StringTable.GetString(1123834120) & ex.ToString)
                                 End Try
                             End If
                         Catch ex As Exception
-                            _logger.writeLog(StringTable.GetString(1123835625) & ex.ToString)
+                            _logger.Log(StringTable.GetString(1123835625) & ex.ToString)
                         End Try
                     End If
                     ProgressView.LastMessage = String.Empty
@@ -409,7 +409,7 @@ Partial Public NotInheritable Class DownloadForm
                 ControlRedrawHelper.ResumeRedrawAndRefresh(PanelMain)
             End If
         Catch ex As Exception
-            _logger.writeLog(StringTable.GetString(1123835594) & ex.ToString)
+            _logger.Log(StringTable.GetString(1123835594) & ex.ToString)
         End Try
     End Sub
 
@@ -424,7 +424,7 @@ Partial Public NotInheritable Class DownloadForm
                 ProgressBarTotal.Value = ProgressView.TotalProgress
             End If
         Catch ex As Exception
-            _logger.writeLog("EventQueue - TimerEventProgress - Error - " & ex.ToString)
+            _logger.Log("EventQueue - TimerEventProgress - Error - " & ex.ToString)
         End Try
     End Sub
 
@@ -443,7 +443,7 @@ Partial Public NotInheritable Class DownloadForm
                 Catch ex As Exception
 
                 End Try
-                _logger.writeLog("Downloading - " & CurrentFile)
+                _logger.Log("Downloading - " & CurrentFile)
             End If
             Try
                 ProgressView.ProgressValue = 0L

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The program's log. Each line is time-stamped and goes to Security.log under StoragePath and to
-''' the log window, under LogLock. Log is another name for writeLog.
+''' the log window, under LogLock.
 ''' </summary>
 Public NotInheritable Class Logger
 	''' <summary>
@@ -27,7 +27,7 @@ Public NotInheritable Class Logger
 		LogWindow.Controls.Add(_lines)
 	End Sub
 
-	Public Sub writeLog(ByVal message As String)
+	Public Sub Log(ByVal message As String)
 		Dim line As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & message
 		SyncLock LogLock
 			Try
@@ -41,10 +41,6 @@ Public NotInheritable Class Logger
 				ShowLine(line)
 			End If
 		End SyncLock
-	End Sub
-
-	Public Sub Log(ByVal message As String)
-		writeLog(message)
 	End Sub
 
 	Private Sub ShowLine(ByVal line As String)
