@@ -314,10 +314,10 @@ Partial Public NotInheritable Class DownloadForm
     Private Sub UpdateLabels()
         Try
             If Me.InvokeRequired Then
-                ' When called off the UI thread, the work is handed to _onFinishHandler through
-                ' Invoke, which blocks until the UI thread runs it. The handler must be set before
-                ' any worker thread calls this.
-                Me.Invoke(_onFinishHandler)
+                ' When called off the UI thread, the work is handed to _updateLabelsCallback
+                ' through Invoke, which blocks until the UI thread runs it. The callback must be set
+                ' before any worker thread calls this.
+                Me.Invoke(_updateLabelsCallback)
             Else
                 LabelFileName.Text = ProgressView.NameText
                 LabelCount.Text = ProgressView.CountText
@@ -416,7 +416,7 @@ Partial Public NotInheritable Class DownloadForm
     Private Sub UpdateProgressBars()
         Try
             If Me.InvokeRequired Then
-                Me.Invoke(_onProgressHandler)
+                Me.Invoke(_updateProgressBarsCallback)
             Else
                 ' ProgressBar.Value throws for a value outside Minimum..Maximum. The catch logs
                 ' it, and if the first bar throws, the second is not set either.

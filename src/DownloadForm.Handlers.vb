@@ -665,10 +665,10 @@ Partial Public NotInheritable Class DownloadForm
 
         Try
 
-            ' This is marshalled to the UI thread through _onErrorHandler before any control is
-            ' touched.
+            ' This is marshalled to the UI thread through _refreshStatusTextCallback before any
+            ' control is touched.
             If Me.InvokeRequired Then
-                Me.Invoke(Me._onErrorHandler)
+                Me.Invoke(Me._refreshStatusTextCallback)
             Else
 
                 ' The flag is cleared before the scan, so it reflects only this pass. The first

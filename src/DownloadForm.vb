@@ -106,9 +106,9 @@ Partial Public NotInheritable Class DownloadForm
     Private _isCancelled As Boolean = False
     Private LastResult As Boolean = False
     Private _onStartHandler As StartCallback
-    Private _onProgressHandler As ProgressCallback
-    Private _onFinishHandler As FinishCallback
-    Private _onErrorHandler As ErrorCallback
+    Private _updateProgressBarsCallback As ProgressCallback
+    Private _updateLabelsCallback As FinishCallback
+    Private _refreshStatusTextCallback As ErrorCallback
     Private _onItemHandler As ThrottleCallback
     Private _hideLogCallback As HideLogCallback
     Private _throttle As TimeoutWebClient = New TimeoutWebClient(600000)
@@ -195,9 +195,9 @@ Partial Public NotInheritable Class DownloadForm
         _isEmbedded = embedded
         ProgressView = New DownloadState()
         ' Worker threads reach the window's refresh methods through these callbacks and events.
-        _onFinishHandler = AddressOf UpdateLabels
-        _onProgressHandler = AddressOf UpdateProgressBars
-        _onErrorHandler = AddressOf RefreshStatusText
+        _updateLabelsCallback = AddressOf UpdateLabels
+        _updateProgressBarsCallback = AddressOf UpdateProgressBars
+        _refreshStatusTextCallback = AddressOf RefreshStatusText
         _hideLogCallback = AddressOf HideLogWindow
         AddHandler FileDoneHandler, AddressOf RefreshFileList
         AddHandler StartedHandler, AddressOf UpdateLabels
